@@ -251,7 +251,9 @@ Namespace Core
 						End With
 					ElseIf source_ctrl.GetType Is GetType(Web.UI.WebControls.CheckBox) Then
 						With CType(source_ctrl, Web.UI.WebControls.CheckBox)
-							Dim sub_handler As String = aPage.ClientScript.GetCallbackEventReference(aPage, "'" & callback_name & ":' + this.value", callback_name & "_callback_handler", "null")
+							' ASP.NET renders this onchange on the box's wrapping span, so the box
+							' is found by its id and its checked state ("true" or "false") is sent.
+							Dim sub_handler As String = aPage.ClientScript.GetCallbackEventReference(aPage, "'" & callback_name & ":' + document.getElementById('" & .ClientID & "').checked", callback_name & "_callback_handler", "null")
 							.Attributes("onchange") = "javascript:" & sub_handler
 						End With
 						' check for control in actionpanel
@@ -378,14 +380,14 @@ Namespace Core
 					Dim data As String = ""
 
 					' Builds the target field values joined by ';' in DataFieldTarget order.
-					' Booleans become "true" or "false", which the client checkbox code compares
-					' against 'true'. Decimals use the "n" format of the current culture, for
+					' Booleans of the row written above become "true" or "false", which the client
+					' checkbox code compares against 'true'. Decimals use the "n" format of the current culture, for
 					' example 1234.5 becomes "1,234.50" in en-US.
 					For Each fld As String In Me.DataFieldTarget.Split(";"c)
 						If data.Length > 0 Then
 							data += ";"
 						End If
-						If TypeOf ds.RowView.Item(fld) Is Boolean Then
+						If TypeOf row.Item(fld) Is Boolean Then
 							data += row(fld).ToString.ToLower
 						ElseIf row.Row.Table.Columns(fld).DataType Is GetType(Decimal) Then
 							data += String.Format("{0:n}", row.Item(fld))

@@ -255,6 +255,46 @@ Namespace Core
          End If
       End Sub
 
+      Private m_WiredViews As New List(Of DataBoundControl)
+
+      ''' <summary>
+      ''' Attaches a view's handlers once, however often WireViews runs: the update and mode
+      ''' handlers of a DetailsView or FormView, and for a GridView bound to a DBDataSource that
+      ''' data source's grid handlers, with validation forced on its button fields.
+      ''' </summary>
+      Private Sub WireEventsVisit(ByVal view As DataBoundControl)
+         Diag.Trace(view.ID)
+         If m_WiredViews.Contains(view) Then
+            Exit Sub
+         End If
+         m_WiredViews.Add(view)
+
+         If TypeOf view Is DetailsView Then
+            Dim details As DetailsView = DirectCast(view, DetailsView)
+            AddHandler details.ItemUpdated, AddressOf DetailsViewItemUpdated
+            AddHandler details.ModeChanging, AddressOf DetailsViewModeChanging
+            AddHandler details.ModeChanged, AddressOf ViewModeChanged
+         ElseIf TypeOf view Is FormView Then
+            Dim form As FormView = DirectCast(view, FormView)
+            AddHandler form.ItemUpdated, AddressOf FormViewItemUpdated
+            AddHandler form.ModeChanging, AddressOf FormViewModeChanging
+            AddHandler form.ModeChanged, AddressOf ViewModeChanged
+         ElseIf TypeOf view Is GridView Then
+            Dim grid As GridView = DirectCast(view, GridView)
+            ' The grid's own data source answers its events; a grid bound otherwise gets none.
+            Dim ds As DBDataSource = TryCast(grid.DataSourceObject, DBDataSource)
+            If ds IsNot Nothing Then
+               AddHandler grid.RowCommand, AddressOf ds.HandleGridCommand
+               AddHandler grid.RowDataBound, AddressOf ds.GridRowDataBound
+               AddHandler grid.RowUpdated, AddressOf ds.GridRowUpdated
+               AddHandler grid.RowDeleted, AddressOf ds.GridRowDeleted
+               AddHandler grid.RowCancelingEdit, AddressOf ds.GridRowCancelingEdit
+               AddHandler grid.RowCreated, AddressOf ds.GridRowCreated
+            End If
+            GridHelper.FixButtonFields(grid)
+         End If
+      End Sub
+
       Private Sub DetailsViewItemUpdated( _
          ByVal sender As Object, _
          ByVal e As System.Web.UI.WebControls.DetailsViewUpdatedEventArgs)

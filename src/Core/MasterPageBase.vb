@@ -34,9 +34,13 @@ Public Class MasterPageBase
         End Get
     End Property
 
+    ''' <summary>
+    ''' Kept in ViewState and created only when ViewState holds none, so every access in a request
+    ''' uses the same instance.
+    ''' </summary>
     Public ReadOnly Property Translator() As PageTranslator
         Get
-            If SessionWrapper.Item("MasterPageTranslator") Is Nothing Then
+            If ViewState("MasterPageTranslator") Is Nothing Then
                 ViewState("MasterPageTranslator") = New PageTranslator()
             End If
             Return CType(ViewState("MasterPageTranslator"), PageTranslator)
