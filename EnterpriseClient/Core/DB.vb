@@ -94,18 +94,15 @@ Namespace Core
         ''' <summary>The primary-key columns of a table, in key order, with their .NET types.</summary>
         Private Function ReadKey(ByVal conn As NpgsqlConnection, ByVal tableName As String) As KeyFieldInfo()
             Dim key As New List(Of KeyFieldInfo)
-            Using cmd As New NpgsqlCommand("SELECT a.attname::text, t.typname::text FROM pg_constraint c " & _
+            Using reader As NpgsqlDataReader = ReadCatalog(conn, tableName, "SELECT a.attname::text, t.typname::text FROM pg_constraint c " & _
                     "JOIN pg_class r ON r.oid = c.conrelid " & _
                     "CROSS JOIN unnest(c.conkey) WITH ORDINALITY k(n, i) " & _
                     "JOIN pg_attribute a ON a.attrelid = c.conrelid AND a.attnum = k.n " & _
                     "JOIN pg_type t ON t.oid = a.atttypid " & _
-                    "WHERE c.contype = 'p' AND r.relname = @t AND pg_table_is_visible(r.oid) ORDER BY k.i", conn)
-                cmd.Parameters.AddWithValue("t", tableName)
-                Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-                    Do While reader.Read()
-                        key.Add(New KeyFieldInfo(reader.GetString(0), ClrType(reader.GetString(1))))
-                    Loop
-                End Using
+                    "WHERE c.contype = 'p' AND r.relname = @t AND pg_table_is_visible(r.oid) ORDER BY k.i")
+                Do While reader.Read()
+                    key.Add(New KeyFieldInfo(reader.GetString(0), ClrType(reader.GetString(1))))
+                Loop
             End Using
             Return key.ToArray()
         End Function
@@ -118,20 +115,24 @@ Namespace Core
         ''' <summary>The foreign keys from or to a table.</summary>
         Private Function ReadForeignKeys(ByVal conn As NpgsqlConnection, ByVal tableName As String) As List(Of ForeignKey)
             Dim keys As New List(Of ForeignKey)
-            Using cmd As New NpgsqlCommand("SELECT src.relname::text, dst.relname::text, " & _
+            Using reader As NpgsqlDataReader = ReadCatalog(conn, tableName, "SELECT src.relname::text, dst.relname::text, " & _
                     String.Format(ColumnsOf, "conkey", "conrelid") & ", " & String.Format(ColumnsOf, "confkey", "confrelid") & _
                     " FROM pg_constraint c JOIN pg_class src ON src.oid = c.conrelid JOIN pg_class dst ON dst.oid = c.confrelid " & _
                     "WHERE c.contype = 'f' AND (src.relname = @t OR dst.relname = @t) AND pg_table_is_visible(src.oid) " & _
-                    "ORDER BY src.relname, c.conname", conn)
-                cmd.Parameters.AddWithValue("t", tableName)
-                Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-                    Do While reader.Read()
-                        keys.Add(New ForeignKey With {.Table = reader.GetString(0), .Target = reader.GetString(1), _
-                            .Columns = CType(reader(2), String()), .TargetColumns = CType(reader(3), String())})
-                    Loop
-                End Using
+                    "ORDER BY src.relname, c.conname")
+                Do While reader.Read()
+                    keys.Add(New ForeignKey With {.Table = reader.GetString(0), .Target = reader.GetString(1), _
+                        .Columns = CType(reader(2), String()), .TargetColumns = CType(reader(3), String())})
+                Loop
             End Using
             Return keys
+        End Function
+
+        ''' <summary>Runs a catalog query with @t bound to the table name.</summary>
+        Private Shared Function ReadCatalog(ByVal conn As NpgsqlConnection, ByVal tableName As String, ByVal sql As String) As NpgsqlDataReader
+            Dim cmd As New NpgsqlCommand(sql, conn)
+            cmd.Parameters.AddWithValue("t", tableName)
+            Return cmd.ExecuteReader()
         End Function
 
         Private Shared Function ClrType(ByVal pgType As String) As Type
