@@ -94,6 +94,7 @@ Namespace Edit
 
         Public ReadOnly Property RowView As DataRowView Implements IDataEditState.RowView
             Get
+                If m_View Is Nothing Then Return Nothing
                 If Key.TableType = DBTableType.List Then Return If(m_View.Count > 0, m_View(0), Nothing)
                 Dim r As DataRow = Row
                 For Each drv As DataRowView In m_View
