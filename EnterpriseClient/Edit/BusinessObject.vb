@@ -217,6 +217,14 @@ Namespace Edit
             Return row
         End Function
 
+        ''' <summary>The first NOT NULL column (without a database default) the row leaves empty, or Nothing.</summary>
+        Friend Shared Function MissingRequired(ByVal row As DataRow) As DataColumn
+            For Each c As DataColumn In row.Table.Columns
+                If CBool(If(c.ExtendedProperties(Required), False)) AndAlso (TypeOf row(c) Is DBNull OrElse Convert.ToString(row(c)) = "") Then Return c
+            Next
+            Return Nothing
+        End Function
+
         ''' <summary>RowFilter text matching every value: [Column] = literal AND ...</summary>
         Friend Shared Function RowFilter(ByVal values As IDictionary(Of String, Object)) As String
             Dim parts As New List(Of String)

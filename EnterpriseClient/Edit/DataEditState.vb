@@ -16,7 +16,7 @@ Namespace Edit
         Private m_Row As DataRow
 
         ''' <summary>Makes the state and loads its data: a List fills the main table, a record its row.</summary>
-        Friend Sub New(ByVal tree As StateTree, ByVal parent As DataEditState, ByVal key As DBDataKey, ByVal unused As Object)
+        Friend Sub New(ByVal tree As StateTree, ByVal parent As DataEditState, ByVal key As DBDataKey)
             m_Tree = tree
             m_Parent = parent
             Me.Key = key
@@ -122,7 +122,7 @@ Namespace Edit
             For Each c As DataEditState In m_Children
                 If c.Key.IsSameAs(key) Then Return c
             Next
-            Dim state As New DataEditState(m_Tree, Me, key, Nothing)
+            Dim state As New DataEditState(m_Tree, Me, key)
             m_Children.Add(state)
             Return state
         End Function
@@ -133,11 +133,10 @@ Namespace Edit
             If Not m_BusinessObject.SupressValidation Then
                 For Each r As DataRow In rows
                     If r.RowState <> DataRowState.Added AndAlso r.RowState <> DataRowState.Modified Then Continue For
-                    For Each c As DataColumn In r.Table.Columns
-                        If CBool(If(c.ExtendedProperties(BusinessObject.Required), False)) AndAlso (TypeOf r(c) Is DBNull OrElse Convert.ToString(r(c)) = "") Then
-                            Throw New StateValidationException(If(FindStateOf(r), Me), String.Format("{0}: the field {1} is required.", r.Table.TableName, c.ColumnName))
-                        End If
-                    Next
+                    Dim missing As DataColumn = BusinessObject.MissingRequired(r)
+                    If missing IsNot Nothing Then
+                        Throw New StateValidationException(If(FindStateOf(r), Me), String.Format("{0}: the field {1} is required.", r.Table.TableName, missing.ColumnName))
+                    End If
                 Next
             End If
             For Each r As DataRow In rows

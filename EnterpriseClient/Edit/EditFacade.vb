@@ -89,7 +89,7 @@ Namespace Edit
         Private m_NextIndex As Integer
 
         Public Sub New(ByVal rootUrl As String)
-            Root = New DataEditState(Me, Nothing, New DBDataKey("", "", DBTableType.Root, False, EditMode.None), Nothing)
+            Root = New DataEditState(Me, Nothing, New DBDataKey("", "", DBTableType.Root, False, EditMode.None))
             Root.Url = rootUrl
         End Sub
 

@@ -174,12 +174,9 @@ Namespace Views
                 End Try
                 If Not Object.Equals(row(column), value) Then row(column) = value
             Next
-            If Not BO.SupressValidation Then
-                For Each c As DataColumn In row.Table.Columns
-                    If CBool(If(c.ExtendedProperties(BusinessObject.Required), False)) AndAlso (TypeOf row(c) Is DBNull OrElse Convert.ToString(row(c)) = "") Then
-                        Throw New ValidationException(String.Format("The field {0} is required.", c.ColumnName))
-                    End If
-                Next
+            Dim missing As DataColumn = BusinessObject.MissingRequired(row)
+            If Not BO.SupressValidation AndAlso missing IsNot Nothing Then
+                Throw New ValidationException(String.Format("The field {0} is required.", missing.ColumnName))
             End If
             If BO.PendingNew.ContainsKey(m_Name) AndAlso BO.PendingNew(m_Name) Is row Then BO.PendingNew.Remove(m_Name)
             WriteList()
