@@ -3,6 +3,7 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports EnterpriseASPClient.Controls
 Imports EnterpriseASPClient.Core
+Imports Npgsql
 Imports Xunit
 
 ''' <summary>Jobs of src/ that run without the ASP.NET host: charts, menus, script literals, grid guards, action buttons.</summary>
@@ -172,18 +173,48 @@ Public Class SrcTests
     End Sub
 
     <Fact>
-    Public Sub ActionPanelMakesOneButtonPerAction()
+    Public Sub CheckBoxCallbackSendsCheckedStateAndMasterKeepsOneTranslator()
         Web.NewSession(Nothing)
         Dim page As New PageBase()
-        Dim panel As New ActionPanel With {.ID = "ActionPanel1", .Actions = "__Edit; __Save;__Cancel;Memorize"}
+        Dim box As New CheckBox With {.ID = "chkMemo"}
+        page.Controls.Add(box)
+        page.Controls.Add(New Label With {.ID = "lblMemo"})
+        Dim link As New CallbackLink With {.Source = "chkMemo", .Target = "lblMemo"}
+        link.RegisterScript(page)
+        Assert.Contains("'chkMemo:' + document.getElementById('chkMemo').checked", box.Attributes("onchange"))
+        Dim master As New MasterPageBase()
+        Assert.Same(master.Translator, master.Translator)
+    End Sub
+
+    ''' <summary>Renders its buttons without the server form that the host's page markup has.</summary>
+    Private Class FormlessPage
+        Inherits PageBase
+        Public Overrides Sub VerifyRenderingInServerForm(ByVal control As Control)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ActionPanelMakesOneTranslatedButtonPerAction()
+        Dim act As String = "Post" & Guid.NewGuid().ToString("N")
+        Web.NewSession(Nothing).Session("Language") = EnterpriseCommon.Core.SupportedLanguage.de_DE
+        Using conn As NpgsqlConnection = EnterpriseClient.Core.DB.DataAccessor.OpenConnection(),
+              cmd As New NpgsqlCommand("INSERT INTO ""Translations"" VALUES ('de_DE', @id, 'Buchen')", conn)
+            cmd.Parameters.AddWithValue("id", act)
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim page As New FormlessPage With {.EnableEventValidation = False}
+        Dim panel As New ActionPanel With {.ID = "ActionPanel1", .Actions = "__Edit; __Save;__Cancel;" & act}
         page.Controls.Add(panel)
-        Dim save As Button = Assert.IsType(Of Button)(panel.GetActionButton("__Save"))
-        Assert.Equal("Save", save.Text)
-        Assert.Equal("Memorize", DirectCast(panel.GetActionButton("Memorize"), Button).Text)
         Assert.Equal(4, panel.Controls.Count)
+        Assert.Equal("Buchen", DirectCast(panel.GetActionButton(act), Button).Text)
+        Dim save As Button = Assert.IsType(Of Button)(panel.GetActionButton("__Save"))
+        Assert.Equal(page.Translator.Translate("Save"), save.Text)
         Assert.Null(panel.GetActionButton("Post"))
         panel.HideButton("__Edit")
         Assert.False(panel.GetActionButton("__Edit").Visible)
         Assert.True(save.Visible)
+        ' A button answered by a callback does not post the form as well.
+        save.Attributes("onclick") = "javascript:cb()"
+        Assert.Contains("javascript:cb(); return false;", Render(panel))
     End Sub
 End Class
