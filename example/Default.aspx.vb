@@ -1,7 +1,11 @@
+''' <summary>Root: the form tree and the way in; ?theme=Name chooses the session's theme (empty for none).</summary>
 Public Class DefaultPage
-    Inherits System.Web.UI.Page
-    Protected lblHello As System.Web.UI.WebControls.Label
-    Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        lblHello.Text = "Hello from VB"
+    Inherits EnterpriseASPClient.Core.PageBase
+
+    Protected Overrides Sub OnPreInit(ByVal e As EventArgs)
+        If Request.QueryString("theme") IsNot Nothing Then
+            Session("Theme") = If(Request.QueryString("theme") = "", Nothing, Request.QueryString("theme"))
+        End If
+        MyBase.OnPreInit(e)
     End Sub
 End Class

@@ -1,0 +1,69 @@
+<%@ Page MasterPageFile="~/masterpages/Main.master" Inherits="EnterpriseASPClient.Core.PageBase" Title="Order" %>
+<asp:Content ContentPlaceHolderID="Main" runat="server">
+    <erp:DBDataSource ID="dsOrder" runat="server" ObjectName="OrderHeader" TableType="Detail" />
+    <erp:FormTree ID="FormTree1" runat="server" />
+    <erp:ActionPanel ID="ActionPanel1" runat="server" Actions="__Edit;__Save;__Cancel;Memorize;PostOrder" />
+    <span id="lockInfo"><%= LockInfo %></span>
+    <erp:ClientCallbackControl ID="Callbacks1" runat="server">
+        <erp:MemorizeCallbackLink Source="ActionPanel1:Memorize" Target="chkMemorize" DataFieldSource="Memorize" />
+        <erp:CallbackLink Source="txtCustomerID" DataFieldSource="CustomerID" DataFieldTarget="CustomerName;ShipToCity" Target="txtCustomerName;lblShipToCity" />
+        <erp:CallbackLink Source="chkPriority" DataFieldSource="Priority" DataFieldTarget="Priority" Target="lblPriority" />
+    </erp:ClientCallbackControl>
+    <asp:MultiView ID="mvTabs" runat="server" ActiveViewIndex="0">
+        <asp:View ID="vOrder" runat="server">
+            <asp:LinkButton ID="tabLines" runat="server" CommandName="SwitchViewByIndex" CommandArgument="1" Text="<%$ Translation: Lines %>" />
+            <asp:DetailsView ID="dvOrder" runat="server" DataSourceID="dsOrder" DataMember="OrderHeader" AutoGenerateRows="false"
+                DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber">
+                <Fields>
+                    <asp:BoundField DataField="OrderNumber" HeaderText="Order" />
+                    <asp:BoundField DataField="OrderDate" HeaderText="Date" />
+                    <asp:BoundField DataField="OrderTotal" HeaderText="Total" />
+                    <asp:CheckBoxField DataField="Posted" HeaderText="Posted" />
+                    <asp:BoundField DataField="LockedBy" HeaderText="Locked by" />
+                </Fields>
+            </asp:DetailsView>
+            <asp:FormView ID="fvOrder" runat="server" DataSourceID="dsOrder" DataMember="OrderHeader" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber">
+                <ItemTemplate>
+                    <asp:Label ID="lblCustomerID" runat="server" Text='<%# Eval("CustomerID") %>' />
+                    <asp:Label ID="lblCustomerName" runat="server" Text='<%# Eval("CustomerName") %>' />
+                    <asp:CheckBox ID="chkMemorize" runat="server" Enabled="false" Checked='<%# Eval("Memorize") is bool && (bool)Eval("Memorize") %>' Text="Memorize" />
+                </ItemTemplate>
+                <EditItemTemplate>
+                    <asp:TextBox ID="txtCustomerID" runat="server" Text='<%# Bind("CustomerID") %>' />
+                    <erp:PopupControl ID="popCustomer" runat="server" TargetURL="CustomerPopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" Text='<%# Bind("CustomerID") %>' Value='<%# Bind("CustomerID") %>' AutoPostBack="true" />
+                    <asp:TextBox ID="txtCustomerName" runat="server" Text='<%# Bind("CustomerName") %>' />
+                    <asp:Label ID="lblShipToCity" runat="server" Text='<%# Eval("ShipToCity") %>' />
+                    <asp:TextBox ID="txtShipToCity" runat="server" AutoPostBack="true" Text='<%# Bind("ShipToCity") %>' />
+                    <asp:CheckBox ID="chkMemorize" runat="server" Checked='<%# Bind("Memorize") %>' Text="Memorize" />
+                    <asp:CheckBox ID="chkPriority" runat="server" Checked='<%# Bind("Priority") %>' Text="Priority" />
+                    <asp:Label ID="lblPriority" runat="server" />
+                </EditItemTemplate>
+            </asp:FormView>
+            <erp:GroupActionPanel ID="gapInvoices" runat="server" Title="<%$ Translation: Invoices %>" />
+            <asp:GridView ID="gvInvoices" runat="server" DataSourceID="dsOrder" DataMember="InvoiceHeader" AutoGenerateColumns="false"
+                DataKeyNames="CompanyID,DivisionID,DepartmentID,InvoiceNumber">
+                <Columns>
+                    <erp:ChildLinkField Text="Open invoice" IsTransactionLink="true" TableType="Detail" />
+                    <asp:BoundField DataField="InvoiceNumber" HeaderText="Invoice" />
+                </Columns>
+            </asp:GridView>
+        </asp:View>
+        <asp:View ID="vLines" runat="server">
+            <asp:LinkButton ID="tabOrder" runat="server" CommandName="SwitchViewByIndex" CommandArgument="0" Text="<%$ Translation: Order %>" />
+            <erp:GroupActionPanel ID="gapLines" runat="server" GroupType="LinkDetailGroup" DataSourceID="dsOrder" Title="<%$ Translation: Lines %>"
+                TitleNew="New line" TitleEdit="Edit order" TargetTable="OrderDetail" TargetUrl="OrderDetailDetail.aspx" TargetViewID="fvOrder" />
+            <erp:ChildLink ID="lnkAddInline" runat="server" DataSourceID="dsOrder" Inline="true" GridID="gvLines" TargetTable="OrderDetail" Text="Add line here" />
+            <erp:SearchPanel ID="spLines" runat="server" GridID="gvLines" />
+            <asp:GridView ID="gvLines" runat="server" DataSourceID="dsOrder" DataMember="OrderDetail" AutoGenerateColumns="false"
+                DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,OrderLineNumber">
+                <Columns>
+                    <asp:CommandField ShowEditButton="true" ShowDeleteButton="true" ButtonType="Image" EditImageUrl="~/images/sortup.gif" DeleteImageUrl="~/images/sortdown.gif" UpdateImageUrl="~/images/sortup.gif" CancelImageUrl="~/images/sortdown.gif" />
+                    <erp:ChildLinkField Text="Open line" TargetUrl="OrderDetailDetail.aspx" />
+                    <asp:BoundField DataField="OrderLineNumber" HeaderText="Line" ReadOnly="true" />
+                    <asp:BoundField DataField="ItemID" HeaderText="Item" />
+                    <asp:BoundField DataField="OrderQty" HeaderText="Qty" />
+                </Columns>
+            </asp:GridView>
+        </asp:View>
+    </asp:MultiView>
+</asp:Content>

@@ -1,0 +1,10 @@
+<%@ Page Title="Sign in" %>
+<!DOCTYPE html>
+<html>
+<head runat="server"><title>Sign in</title></head>
+<body>
+<form id="form1" runat="server">
+    <asp:Login ID="Login1" runat="server" DisplayRememberMe="false" TitleText="Enterprise sign-in" />
+</form>
+</body>
+</html>

@@ -1,0 +1,2 @@
+<%@ Control %>
+<h1><asp:Label ID="lblPageHeader" runat="server" Text="Enterprise" /></h1>
