@@ -7,16 +7,16 @@
         <erp:CallbackLink Source="cmbWarehouse" DataFieldSource="WarehouseID" DataViewTarget="OrderDetail.WarehouseBins_Via_WarehouseBinID" ValueMemberTarget="WarehouseBinID" Target="cmbBin" />
     </erp:ClientCallbackControl>
     <asp:DetailsView ID="dvLine" runat="server" DataSourceID="dsLine" DataMember="OrderDetail" AutoGenerateRows="false"
-        DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,OrderLineNumber">
+        DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,LineNumber">
         <Fields>
             <asp:BoundField DataField="OrderNumber" HeaderText="Order" />
-            <asp:BoundField DataField="OrderLineNumber" HeaderText="Line" />
+            <asp:BoundField DataField="LineNumber" HeaderText="Line" />
             <asp:BoundField DataField="ItemID" HeaderText="Item" />
-            <asp:BoundField DataField="OrderQty" HeaderText="Qty" />
+            <asp:BoundField DataField="Quantity" HeaderText="Qty" />
         </Fields>
     </asp:DetailsView>
     <erp:WarehouseSelector ID="whSelector" runat="server" TargetURL="WarehousePopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" />
-    <asp:FormView ID="fvLine" runat="server" DataSourceID="dsLine" DataMember="OrderDetail" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,OrderLineNumber">
+    <asp:FormView ID="fvLine" runat="server" DataSourceID="dsLine" DataMember="OrderDetail" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,LineNumber">
         <ItemTemplate><span id="lineWarehouse"><%# Eval("WarehouseID") %>/<%# Eval("WarehouseBinID") %></span></ItemTemplate>
         <EditItemTemplate>
             <asp:DropDownList ID="cmbWarehouse" runat="server" DataSourceID="dsLine" DataMember="OrderDetail.Warehouses_Via_WarehouseID" DataTextField="WarehouseID" DataValueField="WarehouseID" SelectedValue='<%# Bind("WarehouseID") %>' />

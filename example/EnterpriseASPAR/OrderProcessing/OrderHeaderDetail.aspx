@@ -6,8 +6,8 @@
     <span id="lockInfo"><%= LockInfo %></span>
     <erp:ClientCallbackControl ID="Callbacks1" runat="server">
         <erp:MemorizeCallbackLink Source="ActionPanel1:Memorize" Target="chkMemorize" DataFieldSource="Memorize" />
-        <erp:CallbackLink Source="txtCustomerID" DataFieldSource="CustomerID" DataFieldTarget="CustomerName;ShipToCity" Target="txtCustomerName;lblShipToCity" />
-        <erp:CallbackLink Source="chkPriority" DataFieldSource="Priority" DataFieldTarget="Priority" Target="lblPriority" />
+        <erp:CallbackLink Source="txtCustomerID" DataFieldSource="CustomerID" DataFieldTarget="CustomerName;CustomerPhone" Target="txtCustomerName;lblCustomerPhone" />
+        <erp:CallbackLink Source="chkPosted" DataFieldSource="Posted" DataFieldTarget="Posted;Total" Target="lblPosted;txtTotal" />
     </erp:ClientCallbackControl>
     <asp:MultiView ID="mvTabs" runat="server" ActiveViewIndex="0">
         <asp:View ID="vOrder" runat="server">
@@ -17,8 +17,7 @@
                 <Fields>
                     <asp:BoundField DataField="OrderNumber" HeaderText="Order" />
                     <asp:BoundField DataField="OrderDate" HeaderText="Date" />
-                    <asp:BoundField DataField="OrderTotal" HeaderText="Total" />
-                    <asp:CheckBoxField DataField="Posted" HeaderText="Posted" />
+                    <asp:BoundField DataField="Total" HeaderText="Total" />
                     <asp:BoundField DataField="LockedBy" HeaderText="Locked by" />
                 </Fields>
             </asp:DetailsView>
@@ -26,17 +25,18 @@
                 <ItemTemplate>
                     <asp:Label ID="lblCustomerID" runat="server" Text='<%# Eval("CustomerID") %>' />
                     <asp:Label ID="lblCustomerName" runat="server" Text='<%# Eval("CustomerName") %>' />
-                    <asp:CheckBox ID="chkMemorize" runat="server" Enabled="false" Checked='<%# Eval("Memorize") is bool && (bool)Eval("Memorize") %>' Text="Memorize" />
+                    <asp:CheckBox ID="chkMemorize" runat="server" Enabled="false" Checked='<%# Eval("Memorize") %>' Text="Memorize" />
                 </ItemTemplate>
                 <EditItemTemplate>
                     <asp:TextBox ID="txtCustomerID" runat="server" Text='<%# Bind("CustomerID") %>' />
                     <erp:PopupControl ID="popCustomer" runat="server" TargetURL="CustomerPopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" Text='<%# Bind("CustomerID") %>' Value='<%# Bind("CustomerID") %>' AutoPostBack="true" />
                     <asp:TextBox ID="txtCustomerName" runat="server" Text='<%# Bind("CustomerName") %>' />
-                    <asp:Label ID="lblShipToCity" runat="server" Text='<%# Eval("ShipToCity") %>' />
-                    <asp:TextBox ID="txtShipToCity" runat="server" AutoPostBack="true" Text='<%# Bind("ShipToCity") %>' />
+                    <asp:Label ID="lblCustomerPhone" runat="server" Text='<%# Eval("CustomerPhone") %>' />
+                    <asp:TextBox ID="txtCustomerPhone" runat="server" AutoPostBack="true" Text='<%# Bind("CustomerPhone") %>' />
                     <asp:CheckBox ID="chkMemorize" runat="server" Checked='<%# Bind("Memorize") %>' Text="Memorize" />
-                    <asp:CheckBox ID="chkPriority" runat="server" Checked='<%# Bind("Priority") %>' Text="Priority" />
-                    <asp:Label ID="lblPriority" runat="server" />
+                    <asp:CheckBox ID="chkPosted" runat="server" Checked='<%# Bind("Posted") %>' Text="Posted" />
+                    <asp:Label ID="lblPosted" runat="server" />
+                    <asp:TextBox ID="txtTotal" runat="server" ReadOnly="true" Text='<%# Eval("Total") %>' />
                 </EditItemTemplate>
             </asp:FormView>
             <erp:GroupActionPanel ID="gapInvoices" runat="server" Title="<%$ Translation: Invoices %>" />
@@ -55,13 +55,13 @@
             <erp:ChildLink ID="lnkAddInline" runat="server" DataSourceID="dsOrder" Inline="true" GridID="gvLines" TargetTable="OrderDetail" Text="Add line here" />
             <erp:SearchPanel ID="spLines" runat="server" GridID="gvLines" />
             <asp:GridView ID="gvLines" runat="server" DataSourceID="dsOrder" DataMember="OrderDetail" AutoGenerateColumns="false"
-                DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,OrderLineNumber">
+                DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,LineNumber">
                 <Columns>
                     <asp:CommandField ShowEditButton="true" ShowDeleteButton="true" ButtonType="Image" EditImageUrl="~/images/sortup.gif" DeleteImageUrl="~/images/sortdown.gif" UpdateImageUrl="~/images/sortup.gif" CancelImageUrl="~/images/sortdown.gif" />
                     <erp:ChildLinkField Text="Open line" TargetUrl="OrderDetailDetail.aspx" />
-                    <asp:BoundField DataField="OrderLineNumber" HeaderText="Line" ReadOnly="true" />
+                    <asp:BoundField DataField="LineNumber" HeaderText="Line" ReadOnly="true" />
                     <asp:BoundField DataField="ItemID" HeaderText="Item" />
-                    <asp:BoundField DataField="OrderQty" HeaderText="Qty" />
+                    <asp:BoundField DataField="Quantity" HeaderText="Qty" />
                 </Columns>
             </asp:GridView>
         </asp:View>

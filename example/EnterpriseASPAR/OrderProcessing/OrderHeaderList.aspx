@@ -12,7 +12,7 @@
             <erp:ChildLinkField Text="Open" TargetUrl="OrderHeaderDetail.aspx" TableType="Detail" />
             <asp:BoundField DataField="OrderNumber" HeaderText="Order" SortExpression="OrderNumber" />
             <asp:BoundField DataField="CustomerID" HeaderText="Customer" SortExpression="CustomerID" />
-            <asp:BoundField DataField="OrderTotal" HeaderText="Total" SortExpression="OrderTotal" />
+            <asp:BoundField DataField="Total" HeaderText="Total" SortExpression="Total" />
             <asp:CheckBoxField DataField="Posted" HeaderText="Posted" />
             <asp:ButtonField Text="Post" CommandName="action:PostOrder" />
         </Columns>
@@ -20,6 +20,6 @@
     <asp:Button ID="btnPostSelected" runat="server" Text="<%$ Translation: Post selected %>" CommandName="batch:PostOrder" CommandArgument="gvOrders" OnCommand="Command" />
     <asp:Button ID="btnNew" runat="server" Text="<%$ Translation: New order %>" CommandName="redirect:OrderHeaderDetail.aspx?new=1" OnCommand="Command" />
     <a id="lnkNew" href="OrderHeaderDetail.aspx?new=1">New order</a>
-    <erp:BarChart ID="barTotals" runat="server" DataTextField="OrderNumber" DataValueField="OrderTotal" ImageWidth="400" ImageHeight="250" AutoDeleteOldFiles="true" />
-    <erp:PieChart ID="pieTotals" runat="server" DataTextField="OrderNumber" DataValueField="OrderTotal" ImageWidth="400" ImageHeight="250" />
+    <erp:BarChart ID="barTotals" runat="server" DataTextField="OrderNumber" DataValueField="Total" ImageWidth="400" ImageHeight="250" AutoDeleteOldFiles="true" />
+    <erp:PieChart ID="pieTotals" runat="server" DataTextField="OrderNumber" DataValueField="Total" ImageWidth="400" ImageHeight="250" />
 </asp:Content>
