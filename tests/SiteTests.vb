@@ -1,0 +1,360 @@
+Imports System.Configuration
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports Npgsql
+Imports Xunit
+
+''' <summary>A browser on the running example site: cookies, the last page, and its form posted back.</summary>
+Public Class Browser
+    Public ReadOnly Cookies As New CookieContainer()
+    Public Html As String = ""
+    Public Url As Uri
+
+    Public Shared ReadOnly Property Root As Uri
+        Get
+            Return New Uri(ConfigurationManager.AppSettings("SiteUrl"))
+        End Get
+    End Property
+
+    Public Shared Function SignedIn(ByVal user As String) As Browser
+        Dim b As New Browser()
+        b.Open("Login.aspx")
+        b.Post("Login1$LoginButton", "Log In", "Login1$UserName", user, "Login1$Password", user)
+        Return b
+    End Function
+
+    Public Function Open(ByVal path As String) As String
+        Return Send(New Uri(Root, path), Nothing)
+    End Function
+
+    ''' <summary>Posts the page's form: its fields as shown, then the given name/value pairs over them.</summary>
+    Public Function Post(ByVal ParamArray pairs() As String) As String
+        Dim fields = FormFields()
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            fields(pairs(i)) = pairs(i + 1)
+        Next
+        Dim body As New StringBuilder()
+        For Each f In fields
+            If f.Value IsNot Nothing Then body.Append(Uri.EscapeDataString(f.Key)).Append("="c).Append(Uri.EscapeDataString(f.Value)).Append("&"c)
+        Next
+        Return Send(Url, body.ToString())
+    End Function
+
+    ''' <summary>A client callback of the page (what GetCallbackEventReference sends); returns the raw answer.</summary>
+    Public Function Callback(ByVal argument As String) As String
+        Dim keep As String = Html
+        Dim result As String = Post("__CALLBACKID", "__Page", "__CALLBACKPARAM", argument)
+        Html = keep
+        Return result
+    End Function
+
+    Private Function FormFields() As Dictionary(Of String, String)
+        Dim fields As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
+            Dim name As String = Attr(m.Value, "name"), type As String = If(Attr(m.Value, "type"), "text").ToLower()
+            If name Is Nothing OrElse type = "submit" OrElse type = "image" OrElse type = "button" Then Continue For
+            If (type = "checkbox" OrElse type = "radio") AndAlso Not m.Value.Contains("checked") Then Continue For
+            fields(name) = WebUtility.HtmlDecode(If(Attr(m.Value, "value"), If(type = "checkbox", "on", "")))
+        Next
+        For Each m As Match In Regex.Matches(Html, "<select\b[^>]*>(.*?)</select>", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
+            Dim opt As Match = Regex.Match(m.Groups(1).Value, "<option[^>]*selected[^>]*>")
+            If Not opt.Success Then opt = Regex.Match(m.Groups(1).Value, "<option[^>]*>")
+            If Attr(m.Value, "name") IsNot Nothing AndAlso opt.Success Then fields(Attr(m.Value, "name")) = WebUtility.HtmlDecode(Attr(opt.Value, "value"))
+        Next
+        fields.Remove("__EVENTTARGET")
+        fields.Remove("__EVENTARGUMENT")
+        Return fields
+    End Function
+
+    Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
+        Dim m As Match = Regex.Match(tag, "\b" & name & "\s*=\s*(""([^""]*)""|'([^']*)')", RegexOptions.IgnoreCase)
+        If Not m.Success Then Return Nothing
+        Return If(m.Groups(2).Success, m.Groups(2).Value, m.Groups(3).Value)
+    End Function
+
+    Private Function Send(ByVal target As Uri, ByVal body As String) As String
+        Dim req = DirectCast(WebRequest.Create(target), HttpWebRequest)
+        req.CookieContainer = Cookies
+        req.Timeout = 120000
+        If body IsNot Nothing Then
+            req.Method = "POST"
+            req.ContentType = "application/x-www-form-urlencoded"
+            Dim bytes = Encoding.UTF8.GetBytes(body)
+            req.GetRequestStream().Write(bytes, 0, bytes.Length)
+        End If
+        Dim resp As HttpWebResponse
+        Try
+            resp = DirectCast(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            resp = DirectCast(ex.Response, HttpWebResponse)
+        End Try
+        Using resp, reader As New StreamReader(resp.GetResponseStream())
+            Url = resp.ResponseUri
+            Html = reader.ReadToEnd()
+        End Using
+        Return Html
+    End Function
+
+    ''' <summary>The value of a column of an order in the site's database.</summary>
+    Public Shared Function OrderValue(ByVal order As Integer, ByVal column As String) As Object
+        Dim cs = New NpgsqlConnectionStringBuilder(ConfigurationManager.AppSettings("EnterpriseDB")) With {.Database = "erp_site"}
+        Using cn As New NpgsqlConnection(cs.ToString())
+            cn.Open()
+            Using cmd As New NpgsqlCommand("SELECT """ & column & """ FROM ""OrderHeader"" WHERE ""DepartmentID"" = 'SALES' AND ""OrderNumber"" = @n", cn)
+                cmd.Parameters.AddWithValue("n", order)
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+End Class
+
+''' <summary>The page jobs of the example site, driven over HTTP like a browser does.</summary>
+Public Class SiteTests
+    Private Const List As String = "EnterpriseASPAR/OrderProcessing/OrderHeaderList.aspx"
+    Private Const Detail As String = "EnterpriseASPAR/OrderProcessing/OrderHeaderDetail.aspx"
+    Private Const P As String = "ctl00$Main$"
+
+    Private Shared Function Rows(ByVal html As String, ByVal pattern As String) As Integer
+        Return Regex.Matches(html, "<td>" & pattern & "</td>").Count
+    End Function
+
+    <Fact>
+    Public Sub SessionCheckSendsSignedOutVisitorsToLogin()
+        Dim anon As New Browser()
+        Assert.Contains("Session expired", anon.Open(List))
+        Assert.Contains("Login.aspx", anon.Html)
+        Assert.Contains("gvOrders", Browser.SignedIn("admin").Open(List))
+    End Sub
+
+    <Fact>
+    Public Sub SignInAndLogOff()
+        Dim b = Browser.SignedIn("admin")
+        Assert.Contains("ACME/MAIN/SALES/admin", b.Open("Default.aspx"))
+        b.Post(P.Replace("Main$", "") & "btnLogOff.x", "1", P.Replace("Main$", "") & "btnLogOff.y", "1")
+        Assert.Contains("Login.aspx", b.Url.ToString())
+        Assert.Contains("Session expired", b.Open(List))
+        Assert.Contains("Not logged in", New Browser().Open("Default.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub ThemeSwitchesMasterButNotLookupMaster()
+        Dim b = Browser.SignedIn("admin")
+        Assert.Contains("blueTheme", b.Open("Default.aspx?theme=Blue"))
+        Assert.Contains("Blue.css", b.Html)
+        Assert.Contains("lookupList", b.Open("EnterpriseASPAR/OrderProcessing/CustomerPopup.aspx"))
+        Assert.DoesNotContain("blueTheme", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub ListPagesSortsAndTakesListKeys()
+        Dim b = Browser.SignedIn("admin")
+        Assert.Equal(10, Rows(b.Open(List), "C00\d"))
+        Assert.Equal(2, Rows(b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Page$2"), "C00\d"))
+        Assert.Contains("sortdown.gif", b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Sort$CustomerID"))
+        Dim keyed = b.Open("EnterpriseASPAR/OrderProcessing/CustomerOrders.aspx?CustomerID=C003")
+        Assert.Equal(4, Rows(keyed, "C003"))
+        Assert.Equal(0, Rows(keyed, "C00[12]"))
+    End Sub
+
+    <Fact>
+    Public Sub DetailOpensByKeyNewAndDisablesKeys()
+        Dim b = Browser.SignedIn("admin")
+        Assert.Contains("Gamma Inc", b.Open(Detail & "?OrderNumber=2"))
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        Assert.Matches("<td disabled=""disabled"">\s*<input[^>]*OrderNumber|<td[^>]*disabled[^>]*>[^<]*<input[^>]*value=""2""", b.Html)
+        Assert.DoesNotContain("Gamma Inc", b.Open(Detail & "?new=1"))
+        Assert.Contains("dvOrder", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub EditLocksSavesAndUnlocks()
+        Dim admin = Browser.SignedIn("admin"), clerk = Browser.SignedIn("clerk")
+        admin.Open(Detail & "?OrderNumber=3")
+        admin.Post(P & "ActionPanel1$__Edit", "Edit")
+        Assert.DoesNotContain("ActionPanel1$__Edit", admin.Html)
+        Assert.Equal("admin", Browser.OrderValue(3, "LockedBy"))
+        clerk.Open(Detail & "?OrderNumber=3")
+        Assert.Contains("Locked By admin", clerk.Html)
+        Assert.Contains("locked by other user", clerk.Post(P & "ActionPanel1$__Edit", "Edit"))
+        admin.Post(P & "ActionPanel1$__Save", "Save", P & "fvOrder$txtCustomerPhone", "555-3333")
+        Assert.Equal("555-3333", Browser.OrderValue(3, "CustomerPhone"))
+        Assert.IsType(Of DBNull)(Browser.OrderValue(3, "LockedBy"))
+        admin.Open(Detail & "?OrderNumber=3")
+        admin.Post(P & "ActionPanel1$__Edit", "Edit")
+        admin.Post(P & "ActionPanel1$__Cancel", "Cancel", P & "fvOrder$txtCustomerPhone", "555-4444")
+        Assert.Equal("555-3333", Browser.OrderValue(3, "CustomerPhone"))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyRequiredFieldGivesMessage()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?new=1")
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        Assert.Matches("addOnLoadAlert\([^)]*CustomerID", b.Post(P & "ActionPanel1$__Save", "Save", P & "fvOrder$txtCustomerID", ""))
+    End Sub
+
+    <Fact>
+    Public Sub GridButtonsFollowRights()
+        Assert.Contains("confirm(", Browser.SignedIn("admin").Open(Detail & "?OrderNumber=1"))
+        Assert.Contains("You have no access permissions to delete this item.", Browser.SignedIn("clerk").Open(Detail & "?OrderNumber=1"))
+    End Sub
+
+    <Fact>
+    Public Sub ActionsRunForRowSelectionAndAlertErrors()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(List)
+        b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "action:PostOrder$4")
+        Assert.Equal(True, Browser.OrderValue(5, "Posted"))
+        Assert.Matches("addOnLoadAlert\([^)]*already posted", b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "action:PostOrder$0"))
+        b.Post(P & "gvOrders$ctl08$ctl00", "on", P & "btnPostSelected", "Post selected")
+        Assert.Equal(True, Browser.OrderValue(7, "Posted"))
+        Assert.Contains("window.open('OrderHeaderDetail.aspx?new=1')", b.Post(P & "btnNew", "New order"))
+    End Sub
+
+    <Fact>
+    Public Sub ChildLinksOpenLinesAndInvoices()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?OrderNumber=1")
+        b.Post("__EVENTTARGET", P & "mvTabs$tabLines")
+        b.Post("__EVENTTARGET", P & "gvLines$ctl02$ctl00$ctl00")
+        Assert.Matches("OrderDetailDetail.aspx\?state=\d+", b.Url.ToString())
+        Assert.Contains("Bolts", b.Html)
+        b.Open(Detail & "?OrderNumber=1")
+        b.Post("__EVENTTARGET", P & "gvInvoices$ctl02$ctl00$ctl00")
+        Assert.Matches("InvoiceHeaderDetail.aspx\?state=\d+", b.Url.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub FormTreeShowsOpenFormsAndNavigates()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(List)
+        b.Post("__EVENTTARGET", P & "gvOrders$ctl03$ctl00$ctl00")
+        Assert.Matches("OrderHeaderDetail.aspx\?state=\d+", b.Url.ToString())
+        Assert.Contains(">OrderHeader<", b.Html)
+        Dim rootNode = Regex.Match(b.Html, "__doPostBack\('(ctl00\$Main\$FormTree1\$ctl00)','(s\d+)'\)")
+        b.Post("__EVENTTARGET", rootNode.Groups(1).Value, "__EVENTARGUMENT", rootNode.Groups(2).Value)
+        Assert.Contains("Default.aspx", b.Url.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub UnknownStateGoesBack()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?state=99999")
+        Assert.Contains("Default.aspx", b.Url.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub AutoPostBackSavesWithoutValidation()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?OrderNumber=4")
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        b.Post("__EVENTTARGET", P & "fvOrder$txtCustomerPhone", P & "fvOrder$txtCustomerPhone", "555-7777", P & "fvOrder$txtCustomerName", "")
+        Assert.Contains("value=""555-7777""", b.Html)
+        Assert.DoesNotContain("addOnLoadAlert", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub CallbacksFillTargets()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?OrderNumber=6")
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        Assert.Contains("Beta Ltd;555-0102", b.Callback("txtCustomerID:C002"))
+        b.Open("EnterpriseASPAR/OrderProcessing/OrderDetailDetail.aspx?OrderNumber=2&LineNumber=3")
+        Assert.Contains("E1", b.Callback("cmbWarehouse:EAST"))
+    End Sub
+
+    <Fact>
+    Public Sub MemorizeFlipsThroughCallback()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?OrderNumber=8")
+        Assert.Contains("true;UnMemorize", b.Callback("Memorize:nothing"))
+        Assert.Contains("false;Memorize", b.Callback("Memorize:nothing"))
+    End Sub
+
+    <Fact>
+    Public Sub SearchFiltersListAndClears()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(List)
+        b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "CustomerID;QEquals;C002")
+        Assert.Equal(4, Rows(b.Html, "C002"))
+        Assert.Equal(0, Rows(b.Html, "C00[13]"))
+        Assert.Contains("[CustomerID] = &#39;C002&#39;", b.Html)
+        Assert.Equal(10, Rows(b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "Clear"), "C00\d"))
+    End Sub
+
+    <Fact>
+    Public Sub WarehouseSelectorShowsLookups()
+        Dim b = Browser.SignedIn("admin")
+        Dim html = b.Open("EnterpriseASPAR/OrderProcessing/OrderDetailDetail.aspx?OrderNumber=1&LineNumber=2")
+        Assert.Matches("<option selected=""selected"" value=""MAIN"">", html)
+        Assert.Matches("<option selected=""selected"" value=""A2"">", html)
+        Assert.Contains("<option value=""EAST"">", html)
+    End Sub
+
+    <Fact>
+    Public Sub PopupReturnsChoice()
+        Dim b = Browser.SignedIn("admin")
+        b.Open("EnterpriseASPAR/OrderProcessing/CustomerPopup.aspx")
+        Assert.Contains("setFieldData(document, 'C002', 'C002')", b.Post("__EVENTTARGET", P & "gvCustomers", "__EVENTARGUMENT", "Select$1"))
+    End Sub
+
+    <Fact>
+    Public Sub GroupHeaderOffersNewAndEdit()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?OrderNumber=2")
+        Dim html = b.Post("__EVENTTARGET", P & "mvTabs$tabLines")
+        Assert.Contains(">New line<", html)
+        Assert.Contains(">Edit order<", html)
+    End Sub
+
+    <Fact>
+    Public Sub LanguageListSwitchesToGerman()
+        Dim b = Browser.SignedIn("admin")
+        b.Open("Default.aspx")
+        Dim html = b.Post("__EVENTTARGET", "ctl00$cmbLanguage", "ctl00$cmbLanguage", "de_DE")
+        Assert.Contains("Auftr", html)
+        Assert.Contains("Sitzung", html)
+    End Sub
+
+    <Fact>
+    Public Sub MenusFollowRights()
+        Assert.Contains("Invoices", Browser.SignedIn("admin").Open("Menu.ashx?id=Order+Processing"))
+        Dim clerk = Browser.SignedIn("clerk")
+        Dim json = clerk.Open("Menu.ashx?id=Order+Processing")
+        Assert.Contains("/EnterpriseASPAR/OrderProcessing/OrderHeaderList.aspx", json)
+        Assert.DoesNotContain("Invoices", json)
+        Assert.DoesNotContain("InvoiceHeaderDetail", clerk.Open("Default.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub TitleOverrideKeepsPageTitle()
+        Dim b = Browser.SignedIn("admin")
+        Assert.Matches("lblPageHeader"">My Orders<", b.Open(List & "?PageTitle=My%20Orders"))
+        Assert.Matches("lblPageHeader"">My Orders<", b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Page$2"))
+    End Sub
+
+    <Fact>
+    Public Sub TabIsRestoredWhenFormOpensAgain()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?OrderNumber=9")
+        Dim url = b.Url.ToString()
+        Assert.DoesNotContain("gvLines", b.Html)
+        b.Post("__EVENTTARGET", P & "mvTabs$tabLines")
+        Assert.Contains("gvLines", b.Open(url))
+    End Sub
+
+    <Fact>
+    Public Sub ChartsDrawJpegs()
+        Dim b = Browser.SignedIn("admin")
+        For Each kind In {"BarChart", "BarChartGradient", "CylinderChart", "CylinderChartGradient"}
+            Dim images = Regex.Matches(b.Open(List & "?chart=" & kind), "src=""(/charts/[^""]+\.jpeg)""")
+            Assert.Equal(2, images.Count)
+            Dim req = WebRequest.Create(New Uri(Browser.Root, images(0).Groups(1).Value))
+            Using resp = req.GetResponse()
+                Assert.Equal("image/jpeg", resp.ContentType)
+            End Using
+        Next
+    End Sub
+End Class
