@@ -50,11 +50,18 @@ Public Class Browser
         Return result
     End Function
 
+    ''' <summary>Clicks the nth postback link with the given text, as __doPostBack does.</summary>
+    Public Function PostLink(ByVal text As String, Optional ByVal nth As Integer = 0) As String
+        Dim q As String = "(?:'|&#39;)"
+        Dim m = Regex.Matches(Html, "__doPostBack\(" & q & "([^'&]+)" & q & "," & q & "([^'&]*)" & q & "\)""[^>]*>" & Regex.Escape(text) & "<")(nth)
+        Return Post("__EVENTTARGET", m.Groups(1).Value, "__EVENTARGUMENT", m.Groups(2).Value)
+    End Function
+
     Private Function FormFields() As Dictionary(Of String, String)
         Dim fields As New Dictionary(Of String, String)
         For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
             Dim name As String = Attr(m.Value, "name"), type As String = If(Attr(m.Value, "type"), "text").ToLower()
-            If name Is Nothing OrElse type = "submit" OrElse type = "image" OrElse type = "button" Then Continue For
+            If name Is Nothing OrElse m.Value.Contains("disabled") OrElse type = "submit" OrElse type = "image" OrElse type = "button" Then Continue For
             If (type = "checkbox" OrElse type = "radio") AndAlso Not m.Value.Contains("checked") Then Continue For
             fields(name) = WebUtility.HtmlDecode(If(Attr(m.Value, "value"), If(type = "checkbox", "on", "")))
         Next
@@ -90,10 +97,11 @@ Public Class Browser
         Catch ex As WebException When ex.Response IsNot Nothing
             resp = DirectCast(ex.Response, HttpWebResponse)
         End Try
-        Using resp, reader As New StreamReader(resp.GetResponseStream())
+        Using reader As New StreamReader(resp.GetResponseStream())
             Url = resp.ResponseUri
             Html = reader.ReadToEnd()
         End Using
+        resp.Close()
         Return Html
     End Function
 
@@ -217,12 +225,12 @@ Public Class SiteTests
     Public Sub ChildLinksOpenLinesAndInvoices()
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=1")
-        b.Post("__EVENTTARGET", P & "mvTabs$tabLines")
-        b.Post("__EVENTTARGET", P & "gvLines$ctl02$ctl00$ctl00")
+        b.PostLink("Lines")
+        b.PostLink("Open line")
         Assert.Matches("OrderDetailDetail.aspx\?state=\d+", b.Url.ToString())
         Assert.Contains("Bolts", b.Html)
         b.Open(Detail & "?OrderNumber=1")
-        b.Post("__EVENTTARGET", P & "gvInvoices$ctl02$ctl00$ctl00")
+        b.PostLink("Open invoice")
         Assert.Matches("InvoiceHeaderDetail.aspx\?state=\d+", b.Url.ToString())
     End Sub
 
@@ -230,11 +238,10 @@ Public Class SiteTests
     Public Sub FormTreeShowsOpenFormsAndNavigates()
         Dim b = Browser.SignedIn("admin")
         b.Open(List)
-        b.Post("__EVENTTARGET", P & "gvOrders$ctl03$ctl00$ctl00")
+        b.PostLink("Open", 1)
         Assert.Matches("OrderHeaderDetail.aspx\?state=\d+", b.Url.ToString())
         Assert.Contains(">OrderHeader<", b.Html)
-        Dim rootNode = Regex.Match(b.Html, "__doPostBack\('(ctl00\$Main\$FormTree1\$ctl00)','(s\d+)'\)")
-        b.Post("__EVENTTARGET", rootNode.Groups(1).Value, "__EVENTARGUMENT", rootNode.Groups(2).Value)
+        b.PostLink("Root")
         Assert.Contains("Default.aspx", b.Url.ToString())
     End Sub
 
@@ -304,7 +311,7 @@ Public Class SiteTests
     Public Sub GroupHeaderOffersNewAndEdit()
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=2")
-        Dim html = b.Post("__EVENTTARGET", P & "mvTabs$tabLines")
+        Dim html = b.PostLink("Lines")
         Assert.Contains(">New line<", html)
         Assert.Contains(">Edit order<", html)
     End Sub
@@ -341,7 +348,7 @@ Public Class SiteTests
         b.Open(Detail & "?OrderNumber=9")
         Dim url = b.Url.ToString()
         Assert.DoesNotContain("gvLines", b.Html)
-        b.Post("__EVENTTARGET", P & "mvTabs$tabLines")
+        b.PostLink("Lines")
         Assert.Contains("gvLines", b.Open(url))
     End Sub
 
