@@ -159,3 +159,26 @@ SELECT 'admin', o, true, true, true
   FROM unnest(ARRAY['OrderHeader', 'InvoiceHeader', 'Customers', 'Warehouses']) o;
 INSERT INTO "AccessPermissions" ("EmployeeID", "ObjectName", "CanInsert", "CanUpdate", "CanDelete")
 VALUES ('clerk', 'OrderHeader', false, false, false);
+
+-- ---------------------------------------------------------------------------------------------
+-- Added for the example site's pages (branch site): German texts of the pages' phrases, and the
+-- warehouse-bin lookup list for admin.
+INSERT INTO "Translations" ("Language", "ObjID", "Text") VALUES
+    ('de_DE', 'Session', 'Sitzung'),
+    ('de_DE', 'Root', 'Stamm'),
+    ('de_DE', 'Orders', 'Aufträge'),
+    ('de_DE', 'Order', 'Auftrag'),
+    ('de_DE', 'Lines', 'Positionen'),
+    ('de_DE', 'Invoices', 'Rechnungen'),
+    ('de_DE', 'Order Processing', 'Auftragsbearbeitung'),
+    ('de_DE', 'Setup', 'Einrichtung'),
+    ('de_DE', 'Customers', 'Kunden'),
+    ('de_DE', 'Edit', 'Bearbeiten'),
+    ('de_DE', 'Save', 'Speichern'),
+    ('de_DE', 'Cancel', 'Abbrechen'),
+    ('de_DE', 'Memorize', 'Merken'),
+    ('de_DE', 'UnMemorize', 'Nicht merken'),
+    ('de_DE', 'Post selected', 'Markierte buchen'),
+    ('de_DE', 'New order', 'Neuer Auftrag');
+INSERT INTO "AccessPermissions" ("EmployeeID", "ObjectName", "CanInsert", "CanUpdate", "CanDelete")
+VALUES ('admin', 'WarehouseBins', false, false, false);
