@@ -8,4 +8,9 @@ Public Class DefaultPage
         End If
         MyBase.OnPreInit(e)
     End Sub
+
+    ''' <summary>Root opens signed out too, showing "Not logged in".</summary>
+    Protected Overrides Function NeedsSession() As Boolean
+        Return False
+    End Function
 End Class

@@ -169,9 +169,9 @@ Public Class SiteTests
     <Fact>
     Public Sub DetailOpensByKeyNewAndDisablesKeys()
         Dim b = Browser.SignedIn("admin")
-        Assert.Contains("Gamma Inc", b.Open(Detail & "?OrderNumber=2"))
+        Assert.Contains("Gamma Inc", b.Open(Detail & "?OrderNumber=10"))
         b.Post(P & "ActionPanel1$__Edit", "Edit")
-        Assert.Matches("<td disabled=""disabled"">\s*<input[^>]*OrderNumber|<td[^>]*disabled[^>]*>[^<]*<input[^>]*value=""2""", b.Html)
+        Assert.Matches("<td disabled=""disabled"">\s*<input[^>]*OrderNumber|<td[^>]*disabled[^>]*>[^<]*<input[^>]*value=""10""", b.Html)
         Assert.DoesNotContain("Gamma Inc", b.Open(Detail & "?new=1"))
         Assert.Contains("dvOrder", b.Html)
     End Sub
@@ -213,9 +213,9 @@ Public Class SiteTests
     Public Sub ActionsRunForRowSelectionAndAlertErrors()
         Dim b = Browser.SignedIn("admin")
         b.Open(List)
-        b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "action:PostOrder$4")
+        b.PostLink("Post", 4)
         Assert.Equal(True, Browser.OrderValue(5, "Posted"))
-        Assert.Matches("addOnLoadAlert\([^)]*already posted", b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "action:PostOrder$0"))
+        Assert.Matches("addOnLoadAlert\([^)]*already posted", b.PostLink("Post", 0))
         b.Post(P & "gvOrders$ctl08$ctl00", "on", P & "btnPostSelected", "Post selected")
         Assert.Equal(True, Browser.OrderValue(7, "Posted"))
         Assert.Contains("window.open('OrderHeaderDetail.aspx?new=1')", b.Post(P & "btnNew", "New order"))
@@ -265,7 +265,7 @@ Public Class SiteTests
     <Fact>
     Public Sub CallbacksFillTargets()
         Dim b = Browser.SignedIn("admin")
-        b.Open(Detail & "?OrderNumber=6")
+        b.Open(Detail & "?OrderNumber=11")
         b.Post(P & "ActionPanel1$__Edit", "Edit")
         Assert.Contains("Beta Ltd;555-0102", b.Callback("txtCustomerID:C002"))
         b.Open("EnterpriseASPAR/OrderProcessing/OrderDetailDetail.aspx?OrderNumber=2&LineNumber=3")
@@ -327,9 +327,9 @@ Public Class SiteTests
 
     <Fact>
     Public Sub MenusFollowRights()
-        Assert.Contains("Invoices", Browser.SignedIn("admin").Open("Menu.ashx?id=Order+Processing"))
+        Assert.Contains("Invoices", Browser.SignedIn("admin").Open("Menu.ashx?id=Order_Processing"))
         Dim clerk = Browser.SignedIn("clerk")
-        Dim json = clerk.Open("Menu.ashx?id=Order+Processing")
+        Dim json = clerk.Open("Menu.ashx?id=Order_Processing")
         Assert.Contains("/EnterpriseASPAR/OrderProcessing/OrderHeaderList.aspx", json)
         Assert.DoesNotContain("Invoices", json)
         Assert.DoesNotContain("InvoiceHeaderDetail", clerk.Open("Default.aspx"))

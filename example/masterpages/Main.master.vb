@@ -9,8 +9,10 @@ Public Class MainMaster
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         HideDisabledForms(MenuSource)
-        If Not IsPostBack Then
-            cmbLanguage.SelectedValue = EnterpriseASPClient.Core.PageBase.Language.ToString()
-        End If
+    End Sub
+
+    ' Set at PreRender: set at Load, Mono raises SelectedIndexChanged (and the language switch) at once.
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As EventArgs) Handles Me.PreRender
+        cmbLanguage.SelectedValue = EnterpriseASPClient.Core.PageBase.Language.ToString()
     End Sub
 End Class
