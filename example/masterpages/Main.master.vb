@@ -9,9 +9,14 @@ Public Class MainMaster
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         HideDisabledForms(MenuSource)
+        ' The list's own change event is not wired: under Mono it also fires on plain requests.
+        Dim chosen As String = Request.Form(cmbLanguage.UniqueID)
+        If IsPostBack AndAlso chosen IsNot Nothing AndAlso chosen <> EnterpriseASPClient.Core.PageBase.Language.ToString() Then
+            cmbLanguage.SelectedValue = chosen
+            cmbLanguage_Change(cmbLanguage, e)
+        End If
     End Sub
 
-    ' Set at PreRender: set at Load, Mono raises SelectedIndexChanged (and the language switch) at once.
     Private Sub Page_PreRender(ByVal sender As Object, ByVal e As EventArgs) Handles Me.PreRender
         cmbLanguage.SelectedValue = EnterpriseASPClient.Core.PageBase.Language.ToString()
     End Sub

@@ -16,6 +16,9 @@ Namespace Controls
 
         Private m_Tree As TreeView
         Private m_PageTranslator As New Core.PageTranslator
+        ' Mono's TreeView raises SelectedNodeChanged when a node's Selected is set in code, so the
+        ' selection made at load is marked and not taken for the user's choice.
+        Private m_Adjusting As Boolean
 
         Private ReadOnly Property Translator() As Core.PageTranslator
             Get
@@ -60,7 +63,9 @@ Namespace Controls
 
             CreateChildControls()
 
+            m_Adjusting = True
             AdjustSelection(displayedState.Index, m_Tree.Nodes)
+            m_Adjusting = False
         End Sub
 
         ''' <summary>
@@ -130,7 +135,7 @@ Namespace Controls
         End Sub
 
         Private Sub SelectedNodeChanged(ByVal sender As Object, ByVal e As System.EventArgs)
-            If m_Tree.SelectedNode Is Nothing Then
+            If m_Adjusting OrElse m_Tree.SelectedNode Is Nothing Then
                 Return
             End If
             Diag.Assert(TypeOf Page Is Core.PageBase, "page should inherit PageBase")
