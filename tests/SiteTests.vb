@@ -100,6 +100,7 @@ Public Class Browser
         Using reader As New StreamReader(resp.GetResponseStream())
             Url = resp.ResponseUri
             Html = reader.ReadToEnd()
+            If Environment.GetEnvironmentVariable("SITE_DUMP") IsNot Nothing Then File.WriteAllText("/tmp/dump-" & Now.Ticks & ".html", Url.ToString() & vbLf & Html)
         End Using
         resp.Close()
         Return Html
@@ -304,7 +305,7 @@ Public Class SiteTests
     Public Sub PopupReturnsChoice()
         Dim b = Browser.SignedIn("admin")
         b.Open("EnterpriseASPAR/OrderProcessing/CustomerPopup.aspx")
-        Assert.Contains("setFieldData(document, 'C002', 'C002')", b.Post("__EVENTTARGET", P & "gvCustomers", "__EVENTARGUMENT", "Select$1"))
+        Assert.Contains("setFieldData(document, 'C002', 'C002')", b.PostLink("C002"))
     End Sub
 
     <Fact>
