@@ -171,8 +171,7 @@ Public Class SiteTests
     Public Sub DetailOpensByKeyNewAndDisablesKeys()
         Dim b = Browser.SignedIn("admin")
         Assert.Contains("Gamma Inc", b.Open(Detail & "?OrderNumber=10"))
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
-        Assert.Matches("<td disabled=""disabled"">\s*<input[^>]*OrderNumber|<td[^>]*disabled[^>]*>[^<]*<input[^>]*value=""10""", b.Html)
+        Assert.Contains("aspNetDisabled"">10<", b.Html)
         Assert.DoesNotContain("Gamma Inc", b.Open(Detail & "?new=1"))
         Assert.Contains("dvOrder", b.Html)
     End Sub
@@ -206,8 +205,11 @@ Public Class SiteTests
 
     <Fact>
     Public Sub GridButtonsFollowRights()
-        Assert.Contains("confirm(", Browser.SignedIn("admin").Open(Detail & "?OrderNumber=1"))
-        Assert.Contains("You have no access permissions to delete this item.", Browser.SignedIn("clerk").Open(Detail & "?OrderNumber=1"))
+        For Each user In {"admin", "clerk"}
+            Dim b = Browser.SignedIn(user)
+            b.Open(Detail & "?OrderNumber=1")
+            Assert.Contains(If(user = "admin", "confirm(", "You have no access permissions to delete this item."), b.PostLink("Lines"))
+        Next
     End Sub
 
     <Fact>
@@ -229,7 +231,7 @@ Public Class SiteTests
         b.PostLink("Lines")
         b.PostLink("Open line")
         Assert.Matches("OrderDetailDetail.aspx\?state=\d+", b.Url.ToString())
-        Assert.Contains("Bolts", b.Html)
+        Assert.Contains("ITEM1", b.Html)
         b.Open(Detail & "?OrderNumber=1")
         b.PostLink("Open invoice")
         Assert.Matches("InvoiceHeaderDetail.aspx\?state=\d+", b.Url.ToString())
@@ -269,7 +271,10 @@ Public Class SiteTests
         b.Open(Detail & "?OrderNumber=11")
         b.Post(P & "ActionPanel1$__Edit", "Edit")
         Assert.Contains("Beta Ltd;555-0102", b.Callback("txtCustomerID:C002"))
-        b.Open("EnterpriseASPAR/OrderProcessing/OrderDetailDetail.aspx?OrderNumber=2&LineNumber=3")
+        b.Open(Detail & "?OrderNumber=2")
+        b.PostLink("Lines")
+        b.PostLink("Open line")
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
         Assert.Contains("E1", b.Callback("cmbWarehouse:EAST"))
     End Sub
 

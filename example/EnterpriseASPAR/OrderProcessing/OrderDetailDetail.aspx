@@ -1,6 +1,6 @@
 <%@ Page MasterPageFile="~/masterpages/Main.master" Inherits="EnterpriseASPClient.Core.PageBase" Title="Order line" %>
 <asp:Content ContentPlaceHolderID="Main" runat="server">
-    <erp:DBDataSource ID="dsLine" runat="server" ObjectName="OrderHeader" TableName="OrderDetail" TableType="Child" />
+    <erp:DBDataSource ID="dsLine" runat="server" ObjectName="OrderHeader" TableName="OrderDetail" TableType="Detail" />
     <erp:FormTree ID="FormTree1" runat="server" />
     <erp:ActionPanel ID="ActionPanel1" runat="server" Actions="__Edit;__Save;__Cancel" />
     <erp:ClientCallbackControl ID="Callbacks1" runat="server">

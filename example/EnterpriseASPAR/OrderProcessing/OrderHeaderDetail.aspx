@@ -57,7 +57,8 @@
             <asp:GridView ID="gvLines" runat="server" DataSourceID="dsOrder" DataMember="OrderDetail" AutoGenerateColumns="false"
                 DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,LineNumber">
                 <Columns>
-                    <asp:CommandField ShowEditButton="true" ShowDeleteButton="true" ButtonType="Image" EditImageUrl="~/images/sortup.gif" DeleteImageUrl="~/images/sortdown.gif" UpdateImageUrl="~/images/sortup.gif" CancelImageUrl="~/images/sortdown.gif" />
+                    <asp:CommandField ShowEditButton="true" ButtonType="Image" EditImageUrl="~/images/sortup.gif" UpdateImageUrl="~/images/sortup.gif" CancelImageUrl="~/images/sortdown.gif" />
+                    <asp:CommandField ShowDeleteButton="true" ButtonType="Image" DeleteImageUrl="~/images/sortdown.gif" />
                     <erp:ChildLinkField Text="Open line" TargetUrl="OrderDetailDetail.aspx" />
                     <asp:BoundField DataField="LineNumber" HeaderText="Line" ReadOnly="true" />
                     <asp:BoundField DataField="ItemID" HeaderText="Item" />
