@@ -228,13 +228,13 @@ Public Class SiteTests
     Public Sub ChildLinksOpenLinesAndInvoices()
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=1")
+        b.PostLink("Open invoice")
+        Assert.Matches("InvoiceHeaderDetail.aspx\?state=\d+", b.Url.ToString())
+        b.Open(Detail & "?OrderNumber=1")
         b.PostLink("Lines")
         b.PostLink("Open line")
         Assert.Matches("OrderDetailDetail.aspx\?state=\d+", b.Url.ToString())
         Assert.Contains("ITEM1", b.Html)
-        b.Open(Detail & "?OrderNumber=1")
-        b.PostLink("Open invoice")
-        Assert.Matches("InvoiceHeaderDetail.aspx\?state=\d+", b.Url.ToString())
     End Sub
 
     <Fact>
@@ -310,7 +310,7 @@ Public Class SiteTests
     Public Sub PopupReturnsChoice()
         Dim b = Browser.SignedIn("admin")
         b.Open("EnterpriseASPAR/OrderProcessing/CustomerPopup.aspx")
-        Assert.Contains("setFieldData(document, 'C002', 'C002')", b.PostLink("C002"))
+        Assert.Contains("setFieldData(document, 'C001', 'C001')", b.PostLink("C001"))
     End Sub
 
     <Fact>
