@@ -100,7 +100,6 @@ Public Class Browser
         Using reader As New StreamReader(resp.GetResponseStream())
             Url = resp.ResponseUri
             Html = reader.ReadToEnd()
-            If Environment.GetEnvironmentVariable("SITE_DUMP") IsNot Nothing Then File.WriteAllText("/tmp/dump-" & Now.Ticks & ".html", Url.ToString() & vbLf & Html)
         End Using
         resp.Close()
         Return Html
