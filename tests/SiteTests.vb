@@ -14,7 +14,7 @@ Public Class Browser
 
     Public Shared ReadOnly Property Root As Uri
         Get
-            Return New Uri(ConfigurationManager.AppSettings("SiteUrl"))
+            Return New Uri(Web.Setting("SiteUrl"))
         End Get
     End Property
 

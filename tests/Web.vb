@@ -5,6 +5,10 @@ Imports System.Reflection
 Imports System.Security.Principal
 Imports System.Web
 Imports System.Web.SessionState
+Imports Xunit
+
+' The tests share HttpContext.Current, the configuration and the databases: run them one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>Test helper: an ASP.NET request context with a session, as the host gives the library.</summary>
 Public Module Web
@@ -20,6 +24,11 @@ Public Module Web
             settings(k) = own(k).Value
         Next
     End Sub
+
+    ''' <summary>An appSetting of tests/App.config.</summary>
+    Public Function Setting(ByVal name As String) As String
+        Return ConfigurationManager.AppSettings(name)
+    End Function
 
     ''' <summary>Makes HttpContext.Current a new request of a new session; userName Nothing is signed out.</summary>
     Public Function NewSession(ByVal userName As String, Optional ByVal query As String = "") As HttpContext
