@@ -1,4 +1,3 @@
-Imports System.Configuration
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -11,12 +10,9 @@ Public Class Browser
     Public ReadOnly Cookies As New CookieContainer()
     Public Html As String = ""
     Public Url As Uri
-
-    Public Shared ReadOnly Property Root As Uri
-        Get
-            Return New Uri(Web.Setting("SiteUrl"))
-        End Get
-    End Property
+    ' Read once: Mono's web configuration drops the test settings after the first request.
+    Public Shared ReadOnly Root As New Uri(Web.Setting("SiteUrl"))
+    Private Shared ReadOnly Db As String = Web.Setting("EnterpriseDB")
 
     Public Shared Function SignedIn(ByVal user As String) As Browser
         Dim b As New Browser()
@@ -107,7 +103,7 @@ Public Class Browser
 
     ''' <summary>The value of a column of an order in the site's database.</summary>
     Public Shared Function OrderValue(ByVal order As Integer, ByVal column As String) As Object
-        Dim cs = New NpgsqlConnectionStringBuilder(ConfigurationManager.AppSettings("EnterpriseDB")) With {.Database = "erp_site"}
+        Dim cs = New NpgsqlConnectionStringBuilder(Db) With {.Database = "erp_site"}
         Using cn As New NpgsqlConnection(cs.ToString())
             cn.Open()
             Using cmd As New NpgsqlCommand("SELECT """ & column & """ FROM ""OrderHeader"" WHERE ""DepartmentID"" = 'SALES' AND ""OrderNumber"" = @n", cn)
@@ -132,7 +128,7 @@ Public Class SiteTests
     Public Sub SessionCheckSendsSignedOutVisitorsToLogin()
         Dim anon As New Browser()
         Assert.Contains("Session expired", anon.Open(List))
-        Assert.Contains("Login.aspx", anon.Html)
+        Assert.Contains("href=""/erp/Login.aspx""", anon.Html)
         Assert.Contains("gvOrders", Browser.SignedIn("admin").Open(List))
     End Sub
 
@@ -333,9 +329,10 @@ Public Class SiteTests
     <Fact>
     Public Sub MenusFollowRights()
         Assert.Contains("Invoices", Browser.SignedIn("admin").Open("Menu.ashx?id=Order_Processing"))
+        Assert.Contains("subUrl: '/erp/Menu.ashx?id=Setup'", Browser.SignedIn("admin").Open("Menu.ashx"))
         Dim clerk = Browser.SignedIn("clerk")
         Dim json = clerk.Open("Menu.ashx?id=Order_Processing")
-        Assert.Contains("/EnterpriseASPAR/OrderProcessing/OrderHeaderList.aspx", json)
+        Assert.Contains("url: '/erp/EnterpriseASPAR/OrderProcessing/OrderHeaderList.aspx?PageTitle=Orders'", json)
         Assert.DoesNotContain("Invoices", json)
         Assert.DoesNotContain("InvoiceHeaderDetail", clerk.Open("Default.aspx"))
     End Sub
@@ -361,7 +358,7 @@ Public Class SiteTests
     Public Sub ChartsDrawJpegs()
         Dim b = Browser.SignedIn("admin")
         For Each kind In {"BarChart", "BarChartGradient", "CylinderChart", "CylinderChartGradient"}
-            Dim images = Regex.Matches(b.Open(List & "?chart=" & kind), "src=""(/charts/[^""]+\.jpeg)""")
+            Dim images = Regex.Matches(b.Open(List & "?chart=" & kind), "src=""(/erp/charts/[^""]+\.jpeg)""")
             Assert.Equal(2, images.Count)
             Dim req = WebRequest.Create(New Uri(Browser.Root, images(0).Groups(1).Value))
             Using resp = req.GetResponse()
