@@ -299,13 +299,15 @@ Public Class SiteTests
         Assert.Matches("<option selected=""selected"" value=""MAIN"">", html)
         Assert.Matches("<option selected=""selected"" value=""A2"">", html)
         Assert.Contains("<option value=""EAST"">", html)
+        b.Open("EnterpriseASPAR/OrderProcessing/WarehousePopup.aspx")
+        Assert.Contains("setFieldData(document, 'EAST/E1', 'EAST\tE1')", b.PostLink("E1"))
     End Sub
 
     <Fact>
     Public Sub PopupReturnsChoice()
         Dim b = Browser.SignedIn("admin")
-        b.Open("EnterpriseASPAR/OrderProcessing/CustomerPopup.aspx")
-        Assert.Contains("setFieldData(document, 'C001', 'C001')", b.PostLink("C001"))
+        Assert.Equal(3, Regex.Matches(b.Open("EnterpriseASPAR/OrderProcessing/CustomerPopup.aspx"), ">C00\d<").Count)
+        Assert.Contains("setFieldData(document, 'C003', 'C003')", b.PostLink("C003"))
     End Sub
 
     <Fact>
@@ -349,9 +351,9 @@ Public Class SiteTests
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=9")
         Dim url = b.Url.ToString()
-        Assert.DoesNotContain("gvLines", b.Html)
+        Assert.DoesNotContain("tabOrder", b.Html)
         b.PostLink("Lines")
-        Assert.Contains("gvLines", b.Open(url))
+        Assert.Contains("tabOrder", b.Open(url))
     End Sub
 
     <Fact>

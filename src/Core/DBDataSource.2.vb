@@ -80,11 +80,12 @@ Namespace Core
             selectArgs.AddSupportedCapabilities(DataSourceCapabilities.RetrieveTotalRowCount)
          End If
 
-         ' One row more than MaximumRows is requested, e.g. 11 rows for a page of 10.
+         ' One row more than MaximumRows is requested, e.g. 11 rows for a page of 10; a grid that
+         ' does not page (MaximumRows 0) asks for 0, all rows.
          Return m_View.ExecuteSelect( _
             selectArgs.SortExpression, _
             selectArgs.StartRowIndex, _
-            selectArgs.MaximumRows + 1, _
+            selectArgs.MaximumRows + Math.Sign(selectArgs.MaximumRows), _
             selectArgs.TotalRowCount)
       End Function
 

@@ -8,7 +8,7 @@ Public Class CustomerPopupPage
     Protected gvCustomers As GridView
 
     Protected Sub Choose(ByVal sender As Object, ByVal e As EventArgs)
-        Dim id As String = DirectCast(gvCustomers.SelectedRow.Cells(0).Controls(0), IButtonControl).Text
-        PopupControl.ReturnValue(id, id)
+        Dim key As DataKey = gvCustomers.SelectedDataKey
+        PopupControl.ReturnValue(CStr(key("CustomerID")), CStr(key("CustomerID")))
     End Sub
 End Class

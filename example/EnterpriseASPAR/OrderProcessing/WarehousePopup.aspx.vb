@@ -8,8 +8,7 @@ Public Class WarehousePopupPage
     Protected gvBins As GridView
 
     Protected Sub Choose(ByVal sender As Object, ByVal e As EventArgs)
-        Dim bin As String = DirectCast(gvBins.SelectedRow.Cells(0).Controls(0), IButtonControl).Text
-        Dim warehouse As String = gvBins.SelectedRow.Cells(1).Text
-        PopupControl.ReturnValue(warehouse & "/" & bin, warehouse & vbTab & bin)
+        Dim key As DataKey = gvBins.SelectedDataKey
+        PopupControl.ReturnValue(key("WarehouseID") & "/" & key("WarehouseBinID"), key("WarehouseID") & vbTab & key("WarehouseBinID"))
     End Sub
 End Class
