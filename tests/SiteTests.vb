@@ -1,3 +1,4 @@
+Imports System.Configuration
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -10,9 +11,9 @@ Public Class Browser
     Public ReadOnly Cookies As New CookieContainer()
     Public Html As String = ""
     Public Url As Uri
-    ' Read once: Mono's web configuration drops the test settings after the first request.
-    Public Shared ReadOnly Root As New Uri(Web.Setting("SiteUrl"))
-    Private Shared ReadOnly Db As String = Web.Setting("EnterpriseDB")
+    ' Read from the file: other tests' web requests leave Mono's AppSettings without the test settings.
+    Private Shared ReadOnly Settings As KeyValueConfigurationCollection = ConfigurationManager.OpenExeConfiguration(GetType(Browser).Assembly.Location).AppSettings.Settings
+    Public Shared ReadOnly Root As New Uri(Settings("SiteUrl").Value)
 
     Public Shared Function SignedIn(ByVal user As String) As Browser
         Dim b As New Browser()
@@ -101,13 +102,14 @@ Public Class Browser
         Return Html
     End Function
 
-    ''' <summary>The value of a column of an order in the site's database.</summary>
-    Public Shared Function OrderValue(ByVal order As Integer, ByVal column As String) As Object
-        Dim cs = New NpgsqlConnectionStringBuilder(Db) With {.Database = "erp_site"}
+    ''' <summary>The value of a column of an order (or of its line) in the site's database.</summary>
+    Public Shared Function OrderValue(ByVal order As Integer, ByVal column As String, Optional ByVal line As Integer = 0) As Object
+        Dim cs = New NpgsqlConnectionStringBuilder(Settings("EnterpriseDB").Value) With {.Database = "erp_site"}
         Using cn As New NpgsqlConnection(cs.ToString())
             cn.Open()
-            Using cmd As New NpgsqlCommand("SELECT """ & column & """ FROM ""OrderHeader"" WHERE ""DepartmentID"" = 'SALES' AND ""OrderNumber"" = @n", cn)
+            Using cmd As New NpgsqlCommand("SELECT """ & column & """ FROM " & If(line = 0, """OrderHeader"" WHERE", """OrderDetail"" WHERE ""LineNumber"" = @l AND") & " ""DepartmentID"" = 'SALES' AND ""OrderNumber"" = @n", cn)
                 cmd.Parameters.AddWithValue("n", order)
+                cmd.Parameters.AddWithValue("l", line)
                 Return cmd.ExecuteScalar()
             End Using
         End Using
@@ -270,7 +272,7 @@ Public Class SiteTests
         b.PostLink("Lines")
         b.PostLink("Open line")
         b.Post(P & "ActionPanel1$__Edit", "Edit")
-        Assert.Contains("E1", b.Callback("cmbWarehouse:EAST"))
+        Assert.Equal("0|E1", b.Callback("cmbWarehouse:EAST"))
     End Sub
 
     <Fact>
@@ -293,7 +295,7 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Public Sub WarehouseSelectorShowsLookups()
+    Public Sub WarehouseSelectorWritesLineSavedIntoOrder()
         Dim b = Browser.SignedIn("admin")
         Dim html = b.Open("EnterpriseASPAR/OrderProcessing/OrderDetailDetail.aspx?OrderNumber=1&LineNumber=2")
         Assert.Matches("<option selected=""selected"" value=""MAIN"">", html)
@@ -301,6 +303,16 @@ Public Class SiteTests
         Assert.Contains("<option value=""EAST"">", html)
         b.Open("EnterpriseASPAR/OrderProcessing/WarehousePopup.aspx")
         Assert.Contains("setFieldData(document, 'EAST/E1', 'EAST\tE1')", b.PostLink("E1"))
+        b.Open(Detail & "?OrderNumber=1")
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        b.PostLink("Lines")
+        b.PostLink("Open line")
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        b.Post(P & "ActionPanel1$__Save", "Save", P & "dvLine$ctl04", "7", P & "whSelector-Warehouse", "EAST", P & "whSelector-WarehouseBin", "E1")
+        Assert.Contains("OrderHeaderDetail.aspx", b.Url.ToString())
+        b.Post(P & "ActionPanel1$__Save", "Save")
+        Assert.Equal("E1", Browser.OrderValue(1, "WarehouseBinID", 1))
+        Assert.Equal(7D, CDec(Browser.OrderValue(1, "Quantity", 1)))
     End Sub
 
     <Fact>
@@ -316,7 +328,8 @@ Public Class SiteTests
         b.Open(Detail & "?OrderNumber=2")
         Dim html = b.PostLink("Lines")
         Assert.Contains(">New line<", html)
-        Assert.Contains(">Edit order<", html)
+        Assert.Contains("txtCustomerID", b.PostLink("Edit order"))
+        Assert.Contains("txtCustomerID", b.PostLink("Invoices"))
     End Sub
 
     <Fact>

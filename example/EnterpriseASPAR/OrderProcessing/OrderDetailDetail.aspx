@@ -1,4 +1,4 @@
-<%@ Page MasterPageFile="~/masterpages/Main.master" Inherits="EnterpriseASPClient.Core.PageBase" Title="Order line" %>
+<%@ Page MasterPageFile="~/masterpages/Main.master" Inherits="Example.OrderDetailDetailPage" Title="Order line" %>
 <asp:Content ContentPlaceHolderID="Main" runat="server">
     <erp:DBDataSource ID="dsLine" runat="server" ObjectName="OrderHeader" TableName="OrderDetail" TableType="Detail" />
     <erp:FormTree ID="FormTree1" runat="server" />
@@ -19,7 +19,7 @@
     <asp:FormView ID="fvLine" runat="server" DataSourceID="dsLine" DataMember="OrderDetail" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,LineNumber">
         <ItemTemplate><span id="lineWarehouse"><%# Eval("WarehouseID") %>/<%# Eval("WarehouseBinID") %></span></ItemTemplate>
         <EditItemTemplate>
-            <asp:DropDownList ID="cmbWarehouse" runat="server" DataSourceID="dsLine" DataMember="OrderDetail.Warehouses_Via_WarehouseID" DataTextField="WarehouseID" DataValueField="WarehouseID" SelectedValue='<%# Bind("WarehouseID") %>' />
+            <asp:DropDownList ID="cmbWarehouse" runat="server" DataSourceID="dsLine" DataMember="OrderDetail.Warehouses_Via_WarehouseID" DataTextField="WarehouseID" DataValueField="WarehouseID" SelectedValue='<%# Eval("WarehouseID") %>' />
             <asp:DropDownList ID="cmbBin" runat="server" />
         </EditItemTemplate>
     </asp:FormView>

@@ -9,36 +9,36 @@
         <erp:CallbackLink Source="txtCustomerID" DataFieldSource="CustomerID" DataFieldTarget="CustomerName;CustomerPhone" Target="txtCustomerName;lblCustomerPhone" />
         <erp:CallbackLink Source="chkPosted" DataFieldSource="Posted" DataFieldTarget="Posted;Total" Target="lblPosted;txtTotal" />
     </erp:ClientCallbackControl>
+    <asp:DetailsView ID="dvOrder" runat="server" DataSourceID="dsOrder" DataMember="OrderHeader" AutoGenerateRows="false"
+        DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber">
+        <Fields>
+            <asp:BoundField DataField="OrderNumber" HeaderText="Order" />
+            <asp:BoundField DataField="OrderDate" HeaderText="Date" />
+            <asp:BoundField DataField="Total" HeaderText="Total" />
+            <asp:BoundField DataField="LockedBy" HeaderText="Locked by" />
+        </Fields>
+    </asp:DetailsView>
+    <asp:FormView ID="fvOrder" runat="server" DataSourceID="dsOrder" DataMember="OrderHeader" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber">
+        <ItemTemplate>
+            <asp:Label ID="lblCustomerID" runat="server" Text='<%# Eval("CustomerID") %>' />
+            <asp:Label ID="lblCustomerName" runat="server" Text='<%# Eval("CustomerName") %>' />
+            <asp:CheckBox ID="chkMemorize" runat="server" Enabled="false" Checked='<%# Eval("Memorize") %>' Text="Memorize" />
+        </ItemTemplate>
+        <EditItemTemplate>
+            <asp:TextBox ID="txtCustomerID" runat="server" Text='<%# Bind("CustomerID") %>' />
+            <erp:PopupControl ID="popCustomer" runat="server" TargetURL="CustomerPopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" Text='<%# Bind("CustomerID") %>' Value='<%# Bind("CustomerID") %>' AutoPostBack="true" />
+            <asp:TextBox ID="txtCustomerName" runat="server" Text='<%# Bind("CustomerName") %>' />
+            <asp:Label ID="lblCustomerPhone" runat="server" Text='<%# Eval("CustomerPhone") %>' />
+            <asp:TextBox ID="txtCustomerPhone" runat="server" AutoPostBack="true" Text='<%# Bind("CustomerPhone") %>' />
+            <asp:CheckBox ID="chkMemorize" runat="server" Checked='<%# Bind("Memorize") %>' Text="Memorize" />
+            <asp:CheckBox ID="chkPosted" runat="server" Checked='<%# Bind("Posted") %>' Text="Posted" />
+            <asp:Label ID="lblPosted" runat="server" />
+            <asp:TextBox ID="txtTotal" runat="server" ReadOnly="true" Text='<%# Eval("Total") %>' />
+        </EditItemTemplate>
+    </asp:FormView>
     <asp:MultiView ID="mvTabs" runat="server" ActiveViewIndex="0">
         <asp:View ID="vOrder" runat="server">
             <asp:LinkButton ID="tabLines" runat="server" CommandName="SwitchViewByIndex" CommandArgument="1" Text="<%$ Translation: Lines %>" />
-            <asp:DetailsView ID="dvOrder" runat="server" DataSourceID="dsOrder" DataMember="OrderHeader" AutoGenerateRows="false"
-                DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber">
-                <Fields>
-                    <asp:BoundField DataField="OrderNumber" HeaderText="Order" />
-                    <asp:BoundField DataField="OrderDate" HeaderText="Date" />
-                    <asp:BoundField DataField="Total" HeaderText="Total" />
-                    <asp:BoundField DataField="LockedBy" HeaderText="Locked by" />
-                </Fields>
-            </asp:DetailsView>
-            <asp:FormView ID="fvOrder" runat="server" DataSourceID="dsOrder" DataMember="OrderHeader" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber">
-                <ItemTemplate>
-                    <asp:Label ID="lblCustomerID" runat="server" Text='<%# Eval("CustomerID") %>' />
-                    <asp:Label ID="lblCustomerName" runat="server" Text='<%# Eval("CustomerName") %>' />
-                    <asp:CheckBox ID="chkMemorize" runat="server" Enabled="false" Checked='<%# Eval("Memorize") %>' Text="Memorize" />
-                </ItemTemplate>
-                <EditItemTemplate>
-                    <asp:TextBox ID="txtCustomerID" runat="server" Text='<%# Bind("CustomerID") %>' />
-                    <erp:PopupControl ID="popCustomer" runat="server" TargetURL="CustomerPopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" Text='<%# Bind("CustomerID") %>' Value='<%# Bind("CustomerID") %>' AutoPostBack="true" />
-                    <asp:TextBox ID="txtCustomerName" runat="server" Text='<%# Bind("CustomerName") %>' />
-                    <asp:Label ID="lblCustomerPhone" runat="server" Text='<%# Eval("CustomerPhone") %>' />
-                    <asp:TextBox ID="txtCustomerPhone" runat="server" AutoPostBack="true" Text='<%# Bind("CustomerPhone") %>' />
-                    <asp:CheckBox ID="chkMemorize" runat="server" Checked='<%# Bind("Memorize") %>' Text="Memorize" />
-                    <asp:CheckBox ID="chkPosted" runat="server" Checked='<%# Bind("Posted") %>' Text="Posted" />
-                    <asp:Label ID="lblPosted" runat="server" />
-                    <asp:TextBox ID="txtTotal" runat="server" ReadOnly="true" Text='<%# Eval("Total") %>' />
-                </EditItemTemplate>
-            </asp:FormView>
             <erp:GroupActionPanel ID="gapInvoices" runat="server" Title="<%$ Translation: Invoices %>" />
             <asp:GridView ID="gvInvoices" runat="server" DataSourceID="dsOrder" DataMember="InvoiceHeader" AutoGenerateColumns="false"
                 DataKeyNames="CompanyID,DivisionID,DepartmentID,InvoiceNumber">
@@ -49,7 +49,7 @@
             </asp:GridView>
         </asp:View>
         <asp:View ID="vLines" runat="server">
-            <asp:LinkButton ID="tabOrder" runat="server" CommandName="SwitchViewByIndex" CommandArgument="0" Text="<%$ Translation: Order %>" />
+            <asp:LinkButton ID="tabOrder" runat="server" CommandName="SwitchViewByIndex" CommandArgument="0" Text="<%$ Translation: Invoices %>" />
             <erp:GroupActionPanel ID="gapLines" runat="server" GroupType="LinkDetailGroup" DataSourceID="dsOrder" Title="<%$ Translation: Lines %>"
                 TitleNew="New line" TitleEdit="Edit order" TargetTable="OrderDetail" TargetUrl="OrderDetailDetail.aspx" TargetViewID="fvOrder" />
             <erp:ChildLink ID="lnkAddInline" runat="server" DataSourceID="dsOrder" Inline="true" GridID="gvLines" TargetTable="OrderDetail" Text="Add line here" />
