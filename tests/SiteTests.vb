@@ -159,7 +159,7 @@ Public Class SiteTests
         Assert.Equal(10, Rows(b.Open(List), "C00\d"))
         Assert.Equal(2, Rows(b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Page$2"), "C00\d"))
         Assert.Contains("sortdown.gif", b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Sort$CustomerID"))
-        Dim keyed = b.Open("EnterpriseASPAR/OrderProcessing/CustomerOrders.aspx?CustomerID=C003")
+        Dim keyed = b.Open("EnterpriseASPAR/OrderProcessing/" & Regex.Match(b.Open(Detail & "?OrderNumber=10"), "CustomerOrders.aspx\?CustomerID=C003").Value)
         Assert.Equal(4, Rows(keyed, "C003"))
         Assert.Equal(0, Rows(keyed, "C00[12]"))
     End Sub
@@ -320,6 +320,9 @@ Public Class SiteTests
         Dim b = Browser.SignedIn("admin")
         Assert.Equal(3, Regex.Matches(b.Open("EnterpriseASPAR/OrderProcessing/CustomerPopup.aspx"), ">C00\d<").Count)
         Assert.Contains("setFieldData(document, 'C003', 'C003')", b.PostLink("C003"))
+        b.Open(Detail & "?OrderNumber=12")
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        Assert.Contains("Alpha Corp", b.Post("__EVENTTARGET", P & "fvOrder$popCustomer", P & "fvOrder$popCustomer", "C001", P & "fvOrder$popCustomer-value", "C001"))
     End Sub
 
     <Fact>

@@ -22,6 +22,7 @@
         <ItemTemplate>
             <asp:Label ID="lblCustomerID" runat="server" Text='<%# Eval("CustomerID") %>' />
             <asp:Label ID="lblCustomerName" runat="server" Text='<%# Eval("CustomerName") %>' />
+            <asp:HyperLink ID="lnkCustomerOrders" runat="server" NavigateUrl='<%# Eval("CustomerID", "CustomerOrders.aspx?CustomerID={0}") %>' Text="Orders of this customer" />
             <asp:CheckBox ID="chkMemorize" runat="server" Enabled="false" Checked='<%# Eval("Memorize") %>' Text="Memorize" />
         </ItemTemplate>
         <EditItemTemplate>
