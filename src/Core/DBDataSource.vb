@@ -556,6 +556,9 @@ Namespace Core
 
         Public ReadOnly Property RowView() As DataRowView
             Get
+                ' Opens the state like State does: the WarehouseSelector reads the row while the
+                ' posted data loads, before any view has asked for the state.
+                InitState()
                 Return m_State.RowView
             End Get
         End Property

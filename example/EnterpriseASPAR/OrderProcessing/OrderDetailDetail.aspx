@@ -1,4 +1,4 @@
-<%@ Page MasterPageFile="~/masterpages/Main.master" Inherits="Example.OrderDetailDetailPage" Title="Order line" %>
+<%@ Page MasterPageFile="~/masterpages/Main.master" Inherits="EnterpriseASPClient.Core.PageBase" Title="Order line" %>
 <asp:Content ContentPlaceHolderID="Main" runat="server">
     <erp:DBDataSource ID="dsLine" runat="server" ObjectName="OrderHeader" TableName="OrderDetail" TableType="Detail" />
     <erp:FormTree ID="FormTree1" runat="server" />
