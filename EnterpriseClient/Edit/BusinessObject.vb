@@ -1,4 +1,5 @@
 Imports System.Globalization
+Imports System.Text.RegularExpressions
 Imports EnterpriseClient.Core
 Imports EnterpriseCommon.Core
 Imports EnterpriseCommon.Meta
@@ -52,7 +53,7 @@ Namespace Edit
         Private Function BuildTable(ByVal info As TableInfo) As DataTable
             Dim table As DataTable = DB.DataAccessor.Query("SELECT * FROM " & DataAccessor.QuoteName(info.Name) & " WHERE false", Nothing)
             table.TableName = info.Name
-            Dim cols As DataTable = DB.DataAccessor.Query("SELECT column_name::text, is_nullable = 'NO' AND column_default IS NULL, COALESCE(column_default LIKE 'nextval(%', false) " &
+            Dim cols As DataTable = DB.DataAccessor.Query("SELECT column_name::text, is_nullable = 'NO' AND column_default IS NULL, COALESCE(column_default LIKE 'nextval(%', false), column_default::text " &
                 "FROM information_schema.columns WHERE table_schema = current_schema() AND table_name = @p0", New Object() {info.Name})
             For Each r As DataRow In cols.Rows
                 Dim c As DataColumn = table.Columns(CStr(r(0)))
@@ -62,6 +63,12 @@ Namespace Edit
                     c.AutoIncrement = True
                     c.AutoIncrementSeed = -1
                     c.AutoIncrementStep = -1
+                ElseIf Not TypeOf r(3) Is DBNull Then
+                    ' A constant default (false, 0, 'text'::text) fills new rows; an expression is left to the database.
+                    Try
+                        c.DefaultValue = Convert.ChangeType(Regex.Replace(CStr(r(3)), "::[\w ]+$", "").Trim("'"c), c.DataType, CultureInfo.InvariantCulture)
+                    Catch ex As FormatException
+                    End Try
                 End If
             Next
             Dim key As New List(Of DataColumn)

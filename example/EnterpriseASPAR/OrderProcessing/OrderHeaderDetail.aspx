@@ -29,7 +29,7 @@
                 </ItemTemplate>
                 <EditItemTemplate>
                     <asp:TextBox ID="txtCustomerID" runat="server" Text='<%# Bind("CustomerID") %>' />
-                    <erp:PopupControl ID="popCustomer" runat="server" TargetURL="CustomerPopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" Text='<%# Bind("CustomerID") %>' Value='<%# Bind("CustomerID") %>' AutoPostBack="true" />
+                    <erp:PopupControl ID="popCustomer" runat="server" TargetURL="CustomerPopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" Text='<%# Eval("CustomerID") %>' Value='<%# Eval("CustomerID") %>' AutoPostBack="true" />
                     <asp:TextBox ID="txtCustomerName" runat="server" Text='<%# Bind("CustomerName") %>' />
                     <asp:Label ID="lblCustomerPhone" runat="server" Text='<%# Eval("CustomerPhone") %>' />
                     <asp:TextBox ID="txtCustomerPhone" runat="server" AutoPostBack="true" Text='<%# Bind("CustomerPhone") %>' />
@@ -40,7 +40,7 @@
                 </EditItemTemplate>
             </asp:FormView>
             <erp:GroupActionPanel ID="gapInvoices" runat="server" Title="<%$ Translation: Invoices %>" />
-            <asp:GridView ID="gvInvoices" runat="server" DataSourceID="dsOrder" DataMember="InvoiceHeader" AutoGenerateColumns="false"
+            <asp:GridView ID="gvInvoices" runat="server" EnableViewState="false" DataSourceID="dsOrder" DataMember="InvoiceHeader" AutoGenerateColumns="false"
                 DataKeyNames="CompanyID,DivisionID,DepartmentID,InvoiceNumber">
                 <Columns>
                     <erp:ChildLinkField Text="Open invoice" IsTransactionLink="true" TableType="Detail" />
