@@ -101,6 +101,8 @@ Public Class EditTests
         Dim before = Count("SELECT count(*) FROM ""OrderHeader""")
         Assert.True(order.Key.IsNewRecord)
         Assert.Equal("SALES", order.RowView("DepartmentID"))
+        Assert.Equal(False, order.RowView("Memorize"))
+        Assert.IsType(Of DBNull)(order.RowView("OrderDate"))
 
         Dim ex = Assert.Throws(Of StateValidationException)(Sub() order.Save())
         Assert.Same(order, ex.TargetState)
