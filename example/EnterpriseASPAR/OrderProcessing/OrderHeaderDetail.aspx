@@ -41,7 +41,7 @@
         <asp:View ID="vOrder" runat="server">
             <asp:LinkButton ID="tabLines" runat="server" CommandName="SwitchViewByIndex" CommandArgument="1" Text="<%$ Translation: Lines %>" />
             <erp:GroupActionPanel ID="gapInvoices" runat="server" Title="<%$ Translation: Invoices %>" />
-            <asp:GridView ID="gvInvoices" runat="server" DataSourceID="dsOrder" DataMember="InvoiceHeader" AutoGenerateColumns="false"
+            <asp:GridView ID="gvInvoices" runat="server" EnableViewState="false" DataSourceID="dsOrder" DataMember="InvoiceHeader" AutoGenerateColumns="false"
                 DataKeyNames="CompanyID,DivisionID,DepartmentID,InvoiceNumber">
                 <Columns>
                     <erp:ChildLinkField Text="Open invoice" IsTransactionLink="true" TableType="Detail" />
