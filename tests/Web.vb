@@ -25,11 +25,6 @@ Public Module Web
         Next
     End Sub
 
-    ''' <summary>An appSetting of tests/App.config.</summary>
-    Public Function Setting(ByVal name As String) As String
-        Return ConfigurationManager.AppSettings(name)
-    End Function
-
     ''' <summary>Makes HttpContext.Current a new request of a new session; userName Nothing is signed out.</summary>
     Public Function NewSession(ByVal userName As String, Optional ByVal query As String = "") As HttpContext
         Dim ctx As New HttpContext(New HttpRequest("Default.aspx", "http://127.0.0.1/Default.aspx", query), New HttpResponse(New StringWriter()))

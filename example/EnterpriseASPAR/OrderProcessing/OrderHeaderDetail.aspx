@@ -1,4 +1,4 @@
-<%@ Page MasterPageFile="~/masterpages/Main.master" Inherits="EnterpriseASPClient.Core.PageBase" Title="Order" %>
+<%@ Page MasterPageFile="~/masterpages/Main.master" Inherits="Example.OrderHeaderDetailPage" Title="Order" %>
 <asp:Content ContentPlaceHolderID="Main" runat="server">
     <erp:DBDataSource ID="dsOrder" runat="server" ObjectName="OrderHeader" TableType="Detail" />
     <erp:FormTree ID="FormTree1" runat="server" />
@@ -27,7 +27,7 @@
         </ItemTemplate>
         <EditItemTemplate>
             <asp:TextBox ID="txtCustomerID" runat="server" Text='<%# Bind("CustomerID") %>' />
-            <erp:PopupControl ID="popCustomer" runat="server" TargetURL="CustomerPopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" Text='<%# Bind("CustomerID") %>' Value='<%# Bind("CustomerID") %>' AutoPostBack="true" />
+            <erp:PopupControl ID="popCustomer" runat="server" TargetURL="CustomerPopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" Text='<%# Eval("CustomerID") %>' Value='<%# Eval("CustomerID") %>' AutoPostBack="true" OnChange="popCustomer_Change" />
             <asp:TextBox ID="txtCustomerName" runat="server" Text='<%# Bind("CustomerName") %>' />
             <asp:Label ID="lblCustomerPhone" runat="server" Text='<%# Eval("CustomerPhone") %>' />
             <asp:TextBox ID="txtCustomerPhone" runat="server" AutoPostBack="true" Text='<%# Bind("CustomerPhone") %>' />
