@@ -6,7 +6,7 @@ Imports EnterpriseASPClient.Core
 Imports Npgsql
 Imports Xunit
 
-''' <summary>Jobs of src/ that run without the ASP.NET host: charts, menus, script literals, grid guards, action buttons.</summary>
+''' <summary>Jobs of src/ that run without the ASP.NET host: charts, menus, script literals, grid guards, action buttons, messages, designer lists.</summary>
 Public Class SrcTests
 
     Private Shared Function Render(ByVal ctl As Control) As String
@@ -217,4 +217,81 @@ Public Class SrcTests
         save.Attributes("onclick") = "javascript:cb()"
         Assert.Contains("javascript:cb(); return false;", Render(panel))
     End Sub
+
+    <Fact>
+    Public Sub MessagesBecomeScriptsRunOnLoadOrTheStoredError()
+        Dim ctx As System.Web.HttpContext = Web.NewSession(Nothing)
+        Dim page As New FormlessPage()
+        page.Controls.Add(New HtmlControls.HtmlForm With {.ID = "form1"})
+        OnLoadActions.Alert(page, "it's done")
+        OnLoadActions.Redirect(page, "Report.aspx?id=7")
+        ASPError.ShowModal("Not allowed", page)
+        ASPError.ShowError(New EnterpriseCommon.Core.ErrorBase(EnterpriseCommon.Core.ErrorKind.User, "Bad date"), page)
+        Dim html As String = Render(page)
+        Assert.Contains("<script>addOnLoadAlert('it\'s done');</script>", html)
+        Assert.Contains("<script>window.open('Report.aspx?id=7')</script>", html)
+        Assert.Contains("<script>addOnLoadAlert('Not allowed');</script>", html)
+        Assert.Contains("<script>addOnLoadAlert('Bad date');</script>", html)
+        ' Application errors, and errors without a page, are kept for the error page with where they happened.
+        Dim appErr As New EnterpriseCommon.Core.ErrorBase(EnterpriseCommon.Core.ErrorKind.Application, "Disk full")
+        ASPError.ShowError(appErr, New FormlessPage())
+        Assert.Same(appErr, ctx.Items("Error"))
+        Assert.Equal("/Default.aspx", appErr.ErrorModule)
+        Dim userErr As New EnterpriseCommon.Core.ErrorBase(EnterpriseCommon.Core.ErrorKind.User, "Late")
+        ASPError.ShowError(userErr)
+        Assert.Same(userErr, ctx.Items("Error"))
+    End Sub
+
+    <Fact>
+    Public Sub DesignerListsControlIdsAndCallbackEntriesOfTheContainer()
+        Web.NewSession(Nothing)
+        Dim page As New PageBase()
+        Dim callbacks As New ClientCallbackControl With {.ID = "ccc"}
+        Dim name As New TextBox With {.ID = "txtName"}
+        Dim city As New TextBox With {.ID = "txtCity"}
+        Dim controls As Control() = {name, New GridView With {.ID = "gvOrders"}, New SearchPanel With {.ID = "spOrders"},
+                                     city, New GridView With {.ID = "gvLines"}, New Label(), callbacks}
+        Dim container As New ComponentModel.Container()
+        For Each c As Control In controls
+            page.Controls.Add(c)
+            container.Add(c)
+        Next
+        Dim context As New DesignContext With {.Owner = container}
+        Assert.Equal({"ccc", "gvLines", "gvOrders", "spOrders", "txtCity", "txtName"}, New ControlConverter().GetStandardValues(context).Cast(Of String)())
+        Assert.Equal({"gvLines", "gvOrders"}, New GridViewConverter().GetStandardValues(context).Cast(Of String)())
+        Assert.Equal({"spOrders"}, New SearchPanelConverter().GetStandardValues(context).Cast(Of String)())
+        Assert.Null(New ControlConverter().GetStandardValues(Nothing))
+        ' The finder resolves the converters' IDs on the page and checks their type.
+        Assert.Same(controls(4), ControlFinder.FindGridView(name, "gvLines"))
+        Assert.Same(controls(2), New ControlFinder(city).FindSearchPanel("spOrders"))
+        Assert.Null(ControlFinder.FindControl(New TextBox(), "gvLines"))
+        Assert.Throws(Of InvalidCastException)(Function() ControlFinder.FindGridView(name, "txtCity"))
+        ' A control's callback entry is the one read from markup, or a new one added once.
+        callbacks.Callbacks.Add(New CallbackLink With {.Target = "txtCity", .Source = "txtName"})
+        Assert.Same(callbacks.Callbacks(0), callbacks.GetCallback(city))
+        Dim added As CallbackLink = callbacks.GetCallback(name)
+        Assert.Same(added, callbacks.GetCallback(name))
+        Assert.Equal({"txtCity", "txtName"}, callbacks.Callbacks.Cast(Of CallbackLink)().Select(Function(l) l.Target))
+    End Sub
+
+    ''' <summary>The property grid's context; the converters read only its design container.</summary>
+    Private Class DesignContext
+        Implements ComponentModel.ITypeDescriptorContext
+        Public Owner As ComponentModel.IContainer
+        Public ReadOnly Property Container As ComponentModel.IContainer Implements ComponentModel.ITypeDescriptorContext.Container
+            Get
+                Return Owner
+            End Get
+        End Property
+        Public ReadOnly Property Instance As Object Implements ComponentModel.ITypeDescriptorContext.Instance
+        Public ReadOnly Property PropertyDescriptor As ComponentModel.PropertyDescriptor Implements ComponentModel.ITypeDescriptorContext.PropertyDescriptor
+        Public Function OnComponentChanging() As Boolean Implements ComponentModel.ITypeDescriptorContext.OnComponentChanging
+            Return True
+        End Function
+        Public Sub OnComponentChanged() Implements ComponentModel.ITypeDescriptorContext.OnComponentChanged
+        End Sub
+        Public Function GetService(ByVal serviceType As Type) As Object Implements IServiceProvider.GetService
+            Return Nothing
+        End Function
+    End Class
 End Class
