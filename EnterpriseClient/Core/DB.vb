@@ -16,12 +16,8 @@ Namespace Core
             If Not session.LoggedIn Then
                 Return False
             End If
-            Using conn As NpgsqlConnection = DataAccessor.OpenConnection(), _
-                  cmd As New NpgsqlCommand("SELECT 1 FROM ""AccessPermissions"" WHERE ""EmployeeID"" = @emp AND ""ObjectName"" = @obj", conn)
-                cmd.Parameters.AddWithValue("emp", session.EmployeeID)
-                cmd.Parameters.AddWithValue("obj", objectName)
-                Return cmd.ExecuteScalar() IsNot Nothing
-            End Using
+            Return DataAccessor.Query("SELECT 1 FROM ""AccessPermissions"" WHERE ""EmployeeID"" = @p0 AND ""ObjectName"" = @p1",
+                                      New Object() {session.EmployeeID, objectName}).Rows.Count > 0
         End Function
     End Class
 

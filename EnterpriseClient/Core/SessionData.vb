@@ -1,6 +1,6 @@
 Imports System.Web
 Imports EnterpriseCommon.Core
-Imports Npgsql
+Imports EnterpriseCommon.Util
 
 Namespace Core
     ''' <summary>The signed-in employee of the current ASP.NET session and the filters that follow from it.</summary>
@@ -14,11 +14,10 @@ Namespace Core
         ''' user signs out or changes keeps nothing of the previous user.</summary>
         Public Shared ReadOnly Property ActiveInstance As SessionData
             Get
-                Dim session = HttpContext.Current.Session
-                Dim data As SessionData = TryCast(session("SessionData"), SessionData)
+                Dim data As SessionData = TryCast(SessionWrapper.Item("SessionData"), SessionData)
                 If data Is Nothing Then
                     data = New SessionData()
-                    session("SessionData") = data
+                    SessionWrapper.Item("SessionData") = data
                 End If
                 Dim user = HttpContext.Current.User
                 Dim userName As String = Nothing
@@ -60,18 +59,13 @@ Namespace Core
             If userName Is Nothing Then
                 Return
             End If
-            Using conn As NpgsqlConnection = DB.DataAccessor.OpenConnection(), _
-                  cmd As New NpgsqlCommand("SELECT ""CompanyID"", ""DivisionID"", ""DepartmentID"" FROM ""Employees"" WHERE ""EmployeeID"" = @emp", conn)
-                cmd.Parameters.AddWithValue("emp", userName)
-                Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-                    If reader.Read() Then
-                        m_LoggedIn = True
-                        For i As Integer = 0 To reader.FieldCount - 1
-                            m_SessionFilters(reader.GetName(i)) = reader.GetValue(i)
-                        Next
-                    End If
-                End Using
-            End Using
+            Dim employee As DataTable = DB.DataAccessor.Query("SELECT ""CompanyID"", ""DivisionID"", ""DepartmentID"" FROM ""Employees"" WHERE ""EmployeeID"" = @p0", New Object() {userName})
+            If employee.Rows.Count > 0 Then
+                m_LoggedIn = True
+                For Each c As DataColumn In employee.Columns
+                    m_SessionFilters(c.ColumnName) = employee.Rows(0)(c)
+                Next
+            End If
         End Sub
     End Class
 End Namespace

@@ -1,5 +1,4 @@
 Imports EnterpriseCommon.Core
-Imports Npgsql
 
 Namespace Core
     ''' <summary>Texts of the Translations table for the current language; a phrase without a row keeps
@@ -10,13 +9,9 @@ Namespace Core
         Public Property Language As SupportedLanguage = SupportedLanguage.en_US Implements ITranslator.Language
 
         Public Function Translate(ByVal objId As String, ByVal defText As String) As String Implements ITranslator.Translate
-            Using conn As NpgsqlConnection = DB.DataAccessor.OpenConnection(), _
-                  cmd As New NpgsqlCommand("SELECT ""Text"" FROM ""Translations"" WHERE ""Language"" = @lang AND ""ObjID"" = @id", conn)
-                cmd.Parameters.AddWithValue("lang", Language.ToString())
-                cmd.Parameters.AddWithValue("id", objId)
-                Dim text As Object = cmd.ExecuteScalar()
-                Return If(text Is Nothing, defText, CStr(text))
-            End Using
+            Dim texts As DataTable = DB.DataAccessor.Query("SELECT ""Text"" FROM ""Translations"" WHERE ""Language"" = @p0 AND ""ObjID"" = @p1",
+                                                           New Object() {Language.ToString(), objId})
+            Return If(texts.Rows.Count = 0, defText, CStr(texts.Rows(0)(0)))
         End Function
 
         ''' <summary>Fills the Text of every phrase of the TranslatorHelper dataset in one query.</summary>
@@ -26,16 +21,11 @@ Namespace Core
             For Each row As DataRow In phrases.Rows
                 ids.Add(CStr(row("Phrase")))
             Next
-            Using conn As NpgsqlConnection = DB.DataAccessor.OpenConnection(), _
-                  cmd As New NpgsqlCommand("SELECT ""ObjID"", ""Text"" FROM ""Translations"" WHERE ""Language"" = @lang AND ""ObjID"" = ANY(@ids)", conn)
-                cmd.Parameters.AddWithValue("lang", Language.ToString())
-                cmd.Parameters.AddWithValue("ids", ids.ToArray())
-                Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-                    Do While reader.Read()
-                        phrases.Rows.Find(reader.GetString(0))("Text") = reader.GetString(1)
-                    Loop
-                End Using
-            End Using
+            Dim texts As DataTable = DB.DataAccessor.Query("SELECT ""ObjID"", ""Text"" FROM ""Translations"" WHERE ""Language"" = @p0 AND ""ObjID"" = ANY(@p1)",
+                                                           New Object() {Language.ToString(), ids.ToArray()})
+            For Each t As DataRow In texts.Rows
+                phrases.Rows.Find(t(0))("Text") = t(1)
+            Next
         End Sub
     End Class
 End Namespace

@@ -236,16 +236,10 @@ Namespace Edit
         Friend Shared Function RowFilter(ByVal values As IDictionary(Of String, Object)) As String
             Dim parts As New List(Of String)
             For Each pair As KeyValuePair(Of String, Object) In values
-                Dim v As Object = pair.Value
-                Dim name As String = "[" & pair.Key.Replace("]", "\]") & "]"
-                If v Is Nothing OrElse TypeOf v Is DBNull Then
-                    parts.Add(name & " IS NULL")
-                ElseIf TypeOf v Is String Then
-                    parts.Add(name & " = '" & CStr(v).Replace("'", "''") & "'")
-                ElseIf TypeOf v Is DateTime Then
-                    parts.Add(name & " = #" & CDate(v).ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "#")
+                If pair.Value Is Nothing OrElse TypeOf pair.Value Is DBNull Then
+                    parts.Add(New QField(pair.Key).ToString() & " IS NULL")
                 Else
-                    parts.Add(name & " = " & Convert.ToString(v, CultureInfo.InvariantCulture))
+                    parts.Add(New QEquals(New QField(pair.Key), New QValue(pair.Value)).ToString())
                 End If
             Next
             Return String.Join(" AND ", parts)

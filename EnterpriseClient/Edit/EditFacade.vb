@@ -1,6 +1,6 @@
+Imports EnterpriseCommon.Configuration
 Imports EnterpriseCommon.Core
-Imports System.Configuration
-Imports System.Web
+Imports EnterpriseCommon.Util
 
 Namespace Edit
     ''' <summary>A node of the session's tree of edit states: Root, then one state per open form.</summary>
@@ -55,10 +55,10 @@ Namespace Edit
 
         Friend Shared ReadOnly Property Tree As StateTree
             Get
-                Dim t As StateTree = CType(HttpContext.Current.Session(SessionKey), StateTree)
+                Dim t As StateTree = CType(SessionWrapper.Item(SessionKey), StateTree)
                 If t Is Nothing Then
-                    t = New StateTree(If(ConfigurationManager.AppSettings("RootUrl"), "~/Default.aspx"))
-                    HttpContext.Current.Session(SessionKey) = t
+                    t = New StateTree(Config.GetSetting("RootUrl", "~/Default.aspx"))
+                    SessionWrapper.Item(SessionKey) = t
                 End If
                 Return t
             End Get

@@ -26,10 +26,6 @@ Namespace Core
         Public Sub New(ByVal message As String)
             MyBase.New(message)
         End Sub
-
-        Public Sub New(ByVal message As String, ByVal innerException As Exception)
-            MyBase.New(message, innerException)
-        End Sub
     End Class
 
     ''' <summary>A write broke a primary key.</summary>
@@ -38,10 +34,6 @@ Namespace Core
 
         Public Sub New(ByVal message As String)
             MyBase.New(message)
-        End Sub
-
-        Public Sub New(ByVal message As String, ByVal innerException As Exception)
-            MyBase.New(message, innerException)
         End Sub
     End Class
 End Namespace
