@@ -3,7 +3,6 @@ Imports System.Web
 Imports EnterpriseClient.Core
 Imports EnterpriseCommon.Core
 Imports EnterpriseCommon.Meta
-Imports Npgsql
 Imports Xunit
 
 ''' <summary>EnterpriseClient.Core: session, rights, translations, object metadata and error texts.</summary>
@@ -14,12 +13,7 @@ Public Class CoreTests
 
     ''' <summary>Runs a statement with @p0, @p1... bound to the values.</summary>
     Private Shared Sub Exec(ByVal sql As String, ByVal ParamArray values As Object())
-        Using conn As NpgsqlConnection = DB.DataAccessor.OpenConnection(), cmd As New NpgsqlCommand(sql, conn)
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("p" & i, values(i))
-            Next
-            cmd.ExecuteNonQuery()
-        End Using
+        DB.DataAccessor.Query(sql, values)
     End Sub
 
     Private Shared Function NewEmployee() As String

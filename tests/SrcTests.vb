@@ -3,7 +3,6 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports EnterpriseASPClient.Controls
 Imports EnterpriseASPClient.Core
-Imports Npgsql
 Imports Xunit
 
 ''' <summary>Jobs of src/ that run without the ASP.NET host: charts, menus, script literals, grid guards, action buttons, messages, designer lists.</summary>
@@ -197,11 +196,7 @@ Public Class SrcTests
     Public Sub ActionPanelMakesOneTranslatedButtonPerAction()
         Dim act As String = "Post" & Guid.NewGuid().ToString("N")
         Web.NewSession(Nothing).Session("Language") = EnterpriseCommon.Core.SupportedLanguage.de_DE
-        Using conn As NpgsqlConnection = EnterpriseClient.Core.DB.DataAccessor.OpenConnection(),
-              cmd As New NpgsqlCommand("INSERT INTO ""Translations"" VALUES ('de_DE', @id, 'Buchen')", conn)
-            cmd.Parameters.AddWithValue("id", act)
-            cmd.ExecuteNonQuery()
-        End Using
+        EnterpriseClient.Core.DB.DataAccessor.Query("INSERT INTO ""Translations"" VALUES ('de_DE', @p0, 'Buchen')", New Object() {act})
         Dim page As New FormlessPage With {.EnableEventValidation = False}
         Dim panel As New ActionPanel With {.ID = "ActionPanel1", .Actions = "__Edit; __Save;__Cancel;" & act}
         page.Controls.Add(panel)
