@@ -118,6 +118,21 @@ BEGIN
     RETURN QUERY SELECT n;
 END $$;
 
+-- Action "PostAll": posts the department's unposted orders as PostOrder does; gives their count.
+CREATE FUNCTION "PostAll"("CompanyID" text, "DivisionID" text, "DepartmentID" text)
+RETURNS integer LANGUAGE plpgsql AS $$
+DECLARE
+    n integer;
+    posted integer := 0;
+BEGIN
+    FOR n IN SELECT h."OrderNumber" FROM "OrderHeader" h
+              WHERE h."CompanyID" = $1 AND h."DivisionID" = $2 AND h."DepartmentID" = $3 AND NOT h."Posted" ORDER BY 1 LOOP
+        PERFORM "PostOrder"($1, $2, $3, n);
+        posted := posted + 1;
+    END LOOP;
+    RETURN posted;
+END $$;
+
 INSERT INTO "Customers" VALUES
     ('ACME', 'MAIN', 'SALES', 'C001', 'Alpha Corp', '555-0101'),
     ('ACME', 'MAIN', 'SALES', 'C002', 'Beta Ltd', '555-0102'),

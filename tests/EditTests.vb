@@ -109,7 +109,10 @@ Public Class EditTests
         Assert.Contains("CustomerID", ex.Message)
         Dim header = ViewFacade.CreateView(order, "OrderHeader")
         Assert.Throws(Of ValidationException)(Function() header.ExecuteUpdate(Nothing, New Hashtable From {{"CustomerID", ""}}))
-        Assert.Throws(Of ArgumentException)(Function() header.ExecuteUpdate(Nothing, New Hashtable From {{"Total", "abc"}}))
+        ' A bad value leaves the row as it was, and the message names the value and the field.
+        Dim bad = Assert.Throws(Of ArgumentException)(Function() header.ExecuteUpdate(Nothing, New Specialized.ListDictionary From {{"CustomerID", "C003"}, {"Total", "abc"}}))
+        Assert.Equal("'abc' is not a valid value for Total.", New ClientError(bad).Message)
+        Assert.IsType(Of DBNull)(order.RowView("CustomerID"))
 
         header.ExecuteUpdate(Nothing, New Hashtable From {{"CustomerID", "C002"}, {"Total", "12.5"}})
         Dim lines = ViewFacade.CreateView(order, "OrderDetail")

@@ -59,7 +59,7 @@ Public Class Browser
         For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
             Dim name As String = Attr(m.Value, "name"), type As String = If(Attr(m.Value, "type"), "text").ToLower()
             If name Is Nothing OrElse m.Value.Contains("disabled") OrElse type = "submit" OrElse type = "image" OrElse type = "button" Then Continue For
-            If (type = "checkbox" OrElse type = "radio") AndAlso Not m.Value.Contains("checked") Then Continue For
+            If (type = "checkbox" OrElse type = "radio") AndAlso Not m.Value.Contains(" checked=") Then Continue For
             fields(name) = WebUtility.HtmlDecode(If(Attr(m.Value, "value"), If(type = "checkbox", "on", "")))
         Next
         For Each m As Match In Regex.Matches(Html, "<select\b[^>]*>(.*?)</select>", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
@@ -179,6 +179,7 @@ Public Class SiteTests
         admin.Open(Detail & "?OrderNumber=3")
         admin.Post(P & "ActionPanel1$__Edit", "Edit")
         Assert.DoesNotContain("ActionPanel1$__Edit", admin.Html)
+        Assert.Contains("value=""3"" name=""ctl00$Main$dvOrder$ctl01"" disabled", admin.Html)
         Assert.Equal("admin", Browser.OrderValue(3, "LockedBy"))
         clerk.Open(Detail & "?OrderNumber=3")
         Assert.Contains("Locked By admin", clerk.Html)
@@ -204,6 +205,32 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub WrongValueKeepsTheFormInEditModeAndWritesNothing()
+        Dim b = Browser.SignedIn("admin")
+        Dim name = Browser.OrderValue(6, "CustomerName")
+        b.Open(Detail & "?OrderNumber=6")
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        b.Post(P & "ActionPanel1$__Save", "Save", P & "dvOrder$ctl03", "abc", P & "fvOrder$txtCustomerName", "Changed")
+        Assert.Contains("OrderHeaderDetail.aspx", b.Url.ToString())
+        Assert.Contains("addOnLoadAlert('\'abc\' is not a valid value for Total.')", b.Html)
+        Assert.Contains("fvOrder$txtCustomerName", b.Html)
+        Assert.Equal(name, Browser.OrderValue(6, "CustomerName"))
+    End Sub
+
+    <Fact>
+    Public Sub WritesNeedTheRights()
+        Dim b = Browser.SignedIn("clerk")
+        b.Open(Detail & "?OrderNumber=10")
+        b.Callback("Memorize:nothing")
+        Assert.Contains("no access permissions to save", b.Post(P & "ActionPanel1$__Save", "Save"))
+        Assert.Equal(False, Browser.OrderValue(10, "Memorize"))
+        b.Open(Detail & "?OrderNumber=9")
+        b.PostLink("Lines")
+        b.PostLink("Add line here")
+        Assert.Contains("no access permissions to save", b.Post(P & "ActionPanel1$__Save", "Save", P & "gvLines$ctl02$ctl04", "ITEMC"))
+    End Sub
+
+    <Fact>
     Public Sub GridButtonsFollowRights()
         For Each user In {"admin", "clerk"}
             Dim b = Browser.SignedIn(user)
@@ -225,6 +252,18 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub PanelActionsPostTheOpenOrderAndTheList()
+        Dim b = Browser.SignedIn("admin")
+        b.Open(Detail & "?OrderNumber=2")
+        Assert.DoesNotContain("addOnLoadAlert", b.Post(P & "ActionPanel1$PostOrder", "PostOrder"))
+        Assert.Equal(True, Browser.OrderValue(2, "Posted"))
+        Assert.Contains("<td>7.50</td>", b.Html)
+        b.Open(List)
+        Assert.DoesNotContain("addOnLoadAlert", b.Post(P & "ActionPanel1$PostAll", "PostAll"))
+        Assert.Equal(True, Browser.OrderValue(12, "Posted"))
+    End Sub
+
+    <Fact>
     Public Sub ChildLinksOpenLinesAndInvoices()
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=1")
@@ -240,10 +279,15 @@ Public Class SiteTests
     <Fact>
     Public Sub FormTreeShowsOpenFormsAndNavigates()
         Dim b = Browser.SignedIn("admin")
-        b.Open(List)
+        Assert.Contains(">OrderHeader<", b.Open(List))
         b.PostLink("Open", 1)
         Assert.Matches("OrderHeaderDetail.aspx\?state=\d+", b.Url.ToString())
         Assert.Contains(">OrderHeader<", b.Html)
+        ' Pending edits of the order survive a visit to the list.
+        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        b.Post("__EVENTTARGET", P & "FormTree1$ctl00", "__EVENTARGUMENT", "sel|0_0", P & "dvOrder$ctl03", "77")
+        Assert.Contains("OrderHeaderList.aspx", b.Url.ToString())
+        Assert.Contains("<td>77</td>", b.PostLink("OrderHeader"))
         b.PostLink("Root")
         Assert.Contains("Default.aspx", b.Url.ToString())
     End Sub

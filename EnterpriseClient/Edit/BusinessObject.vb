@@ -4,6 +4,7 @@ Imports EnterpriseClient.Core
 Imports EnterpriseCommon.Core
 Imports EnterpriseCommon.Meta
 Imports EnterpriseCommon.QueryBuilder
+Imports EnterpriseCommon.Security
 
 Namespace Edit
     ''' <summary>The data of one business object: a DataSet with a table per table of the object, filled
@@ -103,7 +104,10 @@ Namespace Edit
             Dim where As String = DataAccessor.KeyCondition(Typed(table, filter), params)
             If DataPump.SearchExpr IsNot Nothing Then where &= " AND (" & DataPump.SearchExpr.ToSql(params) & ")"
             Quietly(Sub()
-                        table.Clear()
+                        ' Rows with pending changes stay (an open record form may share them).
+                        For Each r As DataRow In table.Select("", "", DataViewRowState.Unchanged)
+                            table.Rows.Remove(r)
+                        Next
                         DB.DataAccessor.Fill(table, String.Format("SELECT * FROM {0} WHERE {1} ORDER BY {2}", DataAccessor.QuoteName(table.TableName), where, KeyOrder(table)), params)
                     End Sub)
         End Sub
@@ -290,8 +294,15 @@ Namespace Edit
 #End Region
 
 #Region "Writing"
-        ''' <summary>Writes every change of the DataSet to the database in one transaction.</summary>
+        ''' <summary>Writes every change of the DataSet to the database in one transaction; new rows need
+        ''' the object's insert right and changed rows its update right.</summary>
         Friend Sub Update()
+            For Each table As DataTable In DataSet.Tables
+                If Not AccessPermissions.CanInsert AndAlso table.Select("", "", DataViewRowState.Added).Length > 0 OrElse
+                   Not AccessPermissions.CanUpdate AndAlso table.Select("", "", DataViewRowState.ModifiedCurrent).Length > 0 Then
+                    Throw New AccessDeniedException("You have no access permissions to save these changes.")
+                End If
+            Next
             DB.DataAccessor.Write(AddressOf WriteChanges)
             Quietly(AddressOf DataSet.AcceptChanges)
             For Each s As DataEditState In States

@@ -207,6 +207,12 @@ Namespace Edit
             If keys Is Nothing Then keys = New FilterSet() {SessionData.ActiveInstance.SessionFilters}
             For Each k As FilterSet In keys
                 Dim args As New Dictionary(Of String, Object)(k)
+                ' A record's state adds the key values of its row that the key set lacks.
+                If Row IsNot Nothing Then
+                    For Each pair As KeyValuePair(Of String, Object) In FilterSet.CreateFromPrimaryKey(Row)
+                        If Not args.ContainsKey(pair.Key) Then args(pair.Key) = pair.Value
+                    Next
+                End If
                 If additionalParams IsNot Nothing Then
                     For Each pair As KeyValuePair(Of String, Object) In additionalParams
                         args(pair.Key) = pair.Value

@@ -162,22 +162,25 @@ Namespace Views
         Public Function ExecuteUpdate(ByVal keys As IDictionary, ByVal values As IDictionary) As Integer Implements IView.ExecuteUpdate
             Dim row As DataRow = FindRow(keys)
             If row Is Nothing Then Return 0
+            ' Every value is converted and checked before any is set, so a bad one leaves the row as it was.
+            Dim converted As New Dictionary(Of DataColumn, Object)
             For Each entry As DictionaryEntry In values
                 Dim column As DataColumn = row.Table.Columns(CStr(entry.Key))
                 If column Is Nothing OrElse Not ShouldEnableField(column.ColumnName) AndAlso Array.IndexOf(row.Table.PrimaryKey, column) < 0 Then Continue For
                 Dim value As Object = entry.Value
                 If value Is Nothing OrElse TypeOf value Is String AndAlso CStr(value) = "" Then value = DBNull.Value
                 Try
-                    value = BusinessObject.ToColumnType(column, value)
+                    converted(column) = BusinessObject.ToColumnType(column, value)
                 Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
-                    Throw New ArgumentException(String.Format("'{0}' is not a valid value for {1}.", entry.Value, column.ColumnName), ex)
+                    Throw New ArgumentException(String.Format("'{0}' is not a valid value for {1}.", entry.Value, column.ColumnName))
                 End Try
-                If Not Object.Equals(row(column), value) Then row(column) = value
+                If Not BO.SupressValidation AndAlso TypeOf converted(column) Is DBNull AndAlso CBool(If(column.ExtendedProperties(BusinessObject.Required), False)) Then
+                    Throw New ValidationException(String.Format("The field {0} is required.", column.ColumnName))
+                End If
             Next
-            Dim missing As DataColumn = BusinessObject.MissingRequired(row)
-            If Not BO.SupressValidation AndAlso missing IsNot Nothing Then
-                Throw New ValidationException(String.Format("The field {0} is required.", missing.ColumnName))
-            End If
+            For Each pair As KeyValuePair(Of DataColumn, Object) In converted
+                If Not Object.Equals(row(pair.Key), pair.Value) Then row(pair.Key) = pair.Value
+            Next
             If BO.PendingNew.ContainsKey(m_Name) AndAlso BO.PendingNew(m_Name) Is row Then BO.PendingNew.Remove(m_Name)
             WriteList()
             Return 1

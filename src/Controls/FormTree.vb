@@ -38,7 +38,8 @@ Namespace Controls
         End Property
 
         Protected Overrides Sub CreateChildControls()
-            ' The tree is built only once, because OnLoad also calls this method directly.
+            ' The tree is built only once, because OnLoad also calls this method directly (after
+            ' clearing it on a first display).
             If m_Tree Is Nothing Then
                 MyBase.CreateChildControls()
                 m_Tree = CreateTree(EditFacade.Root)
@@ -61,6 +62,12 @@ Namespace Controls
                 displayedState = ds.State
             End If
 
+            ' Controls built before the data source read its state lack a form opened in this
+            ' request, so a first display builds the tree again.
+            If Not Page.IsPostBack Then
+                Controls.Clear()
+                m_Tree = Nothing
+            End If
             CreateChildControls()
 
             m_Adjusting = True

@@ -77,6 +77,8 @@ Public Class ControlHelper
     Public Shared Sub SwitchToEditMode(ByVal dataSource As DBDataSource, ByVal view As Control)
         If TypeOf (view) Is DetailsView Then
             CType(view, DetailsView).ChangeMode(DetailsViewMode.Edit)
+            ' Binds now, so the enabling applies to the edit rows that are rendered.
+            view.DataBind()
             ApplyFieldEnabling(dataSource, CType(view, DetailsView))
         ElseIf TypeOf (view) Is FormView Then
             ' FormView gets no per-field enabling.

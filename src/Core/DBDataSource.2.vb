@@ -301,11 +301,12 @@ Namespace Core
          ByVal e As System.Web.UI.WebControls.DetailsViewUpdatedEventArgs)
 
          ' Marking the exception handled keeps it from propagating. The user sees the ClientError
-         ' message as an alert instead.
+         ' message as an alert instead, and the save fails.
          If e.Exception IsNot Nothing Then
             Dim err As New ClientError(e.Exception)
             OnLoadActions.Alert(m_DataSource.Page, err.Message)
             e.ExceptionHandled = True
+            m_SaveSuccessful = False
          End If
 
          ' Runs whether or not the update failed.
@@ -320,6 +321,7 @@ Namespace Core
             Dim err As New ClientError(e.Exception)
             OnLoadActions.Alert(m_DataSource.Page, err.Message)
             e.ExceptionHandled = True
+            m_SaveSuccessful = False
          End If
 
          m_DataSource.DisplayFieldHandlerErrors()

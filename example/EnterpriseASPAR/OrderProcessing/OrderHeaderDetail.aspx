@@ -16,6 +16,7 @@
             <asp:BoundField DataField="OrderDate" HeaderText="Date" />
             <asp:BoundField DataField="Total" HeaderText="Total" />
             <asp:BoundField DataField="LockedBy" HeaderText="Locked by" />
+            <asp:CheckBoxField DataField="Posted" HeaderText="Posted" ReadOnly="true" />
         </Fields>
     </asp:DetailsView>
     <asp:FormView ID="fvOrder" runat="server" DataSourceID="dsOrder" DataMember="OrderHeader" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber">
