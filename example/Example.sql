@@ -147,9 +147,10 @@ INSERT INTO "WarehouseBins" VALUES
     ('ACME', 'MAIN', 'SALES', 'MAIN', 'A2', 'Aisle 2'),
     ('ACME', 'MAIN', 'SALES', 'EAST', 'E1', 'East 1');
 
--- Orders 1 to 12 for the employees' department (two list pages of 10), 13 for another one.
-INSERT INTO "OrderHeader" ("CompanyID", "DivisionID", "DepartmentID", "OrderDate", "CustomerID", "CustomerName", "CustomerPhone")
-SELECT 'ACME', 'MAIN', 'SALES', date '2024-01-01' + i, c."CustomerID", c."CustomerName", c."CustomerPhone"
+-- Orders 1 to 12 for the employees' department (two list pages of 10), with totals for the list's
+-- charts, 13 for another one.
+INSERT INTO "OrderHeader" ("CompanyID", "DivisionID", "DepartmentID", "OrderDate", "CustomerID", "CustomerName", "CustomerPhone", "Total")
+SELECT 'ACME', 'MAIN', 'SALES', date '2024-01-01' + i, c."CustomerID", c."CustomerName", c."CustomerPhone", 10 * i
   FROM generate_series(1, 12) i
   JOIN "Customers" c ON c."CustomerID" = 'C00' || (i % 3 + 1);
 INSERT INTO "Customers" VALUES ('ACME', 'MAIN', 'SERVICE', 'C001', 'Alpha Service', NULL);
@@ -175,9 +176,7 @@ SELECT 'admin', o, true, true, true
 INSERT INTO "AccessPermissions" ("EmployeeID", "ObjectName", "CanInsert", "CanUpdate", "CanDelete")
 VALUES ('clerk', 'OrderHeader', false, false, false);
 
--- ---------------------------------------------------------------------------------------------
--- Added for the example site's pages (branch site): German texts of the pages' phrases, and the
--- warehouse-bin lookup list for admin.
+-- German texts of the pages' phrases, and the warehouse-bin lookup list for admin.
 INSERT INTO "Translations" ("Language", "ObjID", "Text") VALUES
     ('de_DE', 'Session', 'Sitzung'),
     ('de_DE', 'Root', 'Stamm'),

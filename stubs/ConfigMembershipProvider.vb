@@ -1,6 +1,7 @@
 ' STAND-IN for the real sign-in service, which is not rebuilt here: a membership provider whose
 ' users and passwords come from its own configuration attributes in Web.config, for example
-' users="admin:admin;clerk:clerk". It validates a user and names the signed-in user; nothing else.
+' users="admin:admin;clerk:clerk". It validates a user (names match exactly, as Employees does) and
+' names the signed-in user; nothing else.
 Imports System.Collections.Specialized
 Imports System.Web.Security
 
@@ -8,7 +9,7 @@ Namespace Stubs
     Public Class ConfigMembershipProvider
         Inherits MembershipProvider
 
-        Private m_Users As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Private m_Users As New Dictionary(Of String, String)()
 
         Public Overrides Sub Initialize(ByVal name As String, ByVal config As NameValueCollection)
             For Each pair As String In config("users").Split(";"c)

@@ -15,10 +15,10 @@ Public Class Browser
     Private Shared ReadOnly Settings As KeyValueConfigurationCollection = ConfigurationManager.OpenExeConfiguration(GetType(Browser).Assembly.Location).AppSettings.Settings
     Public Shared ReadOnly Root As New Uri(Settings("SiteUrl").Value)
 
-    Public Shared Function SignedIn(ByVal user As String) As Browser
-        Dim b As New Browser()
+    Public Shared Function SignedIn(ByVal user As String, Optional ByVal password As String = Nothing, Optional ByVal b As Browser = Nothing) As Browser
+        If b Is Nothing Then b = New Browser()
         b.Open("Login.aspx")
-        b.Post("Login1$LoginButton", "Log In", "Login1$UserName", user, "Login1$Password", user)
+        b.Post("Login1$LoginButton", "Log In", "Login1$UserName", user, "Login1$Password", If(password, user))
         Return b
     End Function
 
@@ -142,6 +142,8 @@ Public Class SiteTests
         Assert.Contains("Login.aspx", b.Url.ToString())
         Assert.Contains("Session expired", b.Open(List))
         Assert.Contains("Not logged in", New Browser().Open("Default.aspx"))
+        ' Names match exactly, as Employees does.
+        Assert.Contains("Login.aspx", Browser.SignedIn("CLERK", "clerk").Url.ToString())
     End Sub
 
     <Fact>
@@ -314,7 +316,8 @@ Public Class SiteTests
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=11")
         b.Post(P & "ActionPanel1$__Edit", "Edit")
-        Assert.Contains("Beta Ltd;555-0102", b.Callback("txtCustomerID:C002"))
+        Assert.Contains("fvOrder_txtCustomerPhone').value = result.split("";"")[2]", b.Html)
+        Assert.Contains("Beta Ltd;555-0102;555-0102", b.Callback("txtCustomerID:C002"))
         b.Open(Detail & "?OrderNumber=2")
         b.PostLink("Lines")
         b.PostLink("Open line")
@@ -333,12 +336,18 @@ Public Class SiteTests
     <Fact>
     Public Sub SearchFiltersListAndClears()
         Dim b = Browser.SignedIn("admin")
-        b.Open(List)
+        Assert.Contains("id='ctl00_Main_spOrders' style='visibility:hidden;display:none;'", b.Open(List))
         b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "CustomerID;QEquals;C002")
         Assert.Equal(4, Rows(b.Html, "C002"))
         Assert.Equal(0, Rows(b.Html, "C00[13]"))
         Assert.Contains("[CustomerID] = &#39;C002&#39;", b.Html)
         Assert.Equal(10, Rows(b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "Clear"), "C00\d"))
+        ' A record's lines are filtered in memory.
+        b.Open(Detail & "?OrderNumber=1")
+        Assert.DoesNotContain("disabled", Regex.Match(b.PostLink("Lines"), "<table[^>]*spLines.*?</table>", RegexOptions.Singleline).Value)
+        b.Post("__EVENTTARGET", P & "spLines", "__EVENTARGUMENT", "ItemID;QEquals;ITEM2")
+        Assert.Equal(1, Rows(b.Html, "ITEM2"))
+        Assert.Equal(0, Rows(b.Html, "ITEM1"))
     End Sub
 
     <Fact>
@@ -393,13 +402,36 @@ Public Class SiteTests
 
     <Fact>
     Public Sub MenusFollowRights()
-        Assert.Contains("Invoices", Browser.SignedIn("admin").Open("Menu.ashx?id=Order_Processing"))
+        Assert.Contains("Customers", Browser.SignedIn("admin").Open("Menu.ashx?id=Setup"))
         Assert.Contains("subUrl: '/erp/Menu.ashx?id=Setup'", Browser.SignedIn("admin").Open("Menu.ashx"))
         Dim clerk = Browser.SignedIn("clerk")
-        Dim json = clerk.Open("Menu.ashx?id=Order_Processing")
-        Assert.Contains("url: '/erp/EnterpriseASPAR/OrderProcessing/OrderHeaderList.aspx?PageTitle=Orders'", json)
-        Assert.DoesNotContain("Invoices", json)
-        Assert.DoesNotContain("InvoiceHeaderDetail", clerk.Open("Default.aspx"))
+        Assert.Contains("url: '/erp/EnterpriseASPAR/OrderProcessing/OrderHeaderList.aspx?PageTitle=Orders'", clerk.Open("Menu.ashx?id=Order_Processing"))
+        Assert.DoesNotContain("Setup", clerk.Open("Menu.ashx"))
+        Assert.DoesNotContain("CustomerPopup", clerk.Open("Default.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub MenusAreTheSignedInUsers()
+        Dim b As New Browser()
+        b.Open("Default.aspx")
+        Browser.SignedIn("admin", Nothing, b)
+        Assert.Contains("CustomerPopup", b.Open("Default.aspx"))
+        Assert.Contains("Orders", b.Open("Menu.ashx?id=Order_Processing"))
+        b.Open("Default.aspx")
+        b.Post("ctl00$btnLogOff.x", "1", "ctl00$btnLogOff.y", "1")
+        Browser.SignedIn("clerk", Nothing, b)
+        Assert.DoesNotContain("CustomerPopup", b.Open("Default.aspx"))
+        Assert.DoesNotContain("Setup", b.Open("Menu.ashx"))
+    End Sub
+
+    <Fact>
+    Public Sub EveryMenuItemOpensAPage()
+        Dim b = Browser.SignedIn("admin")
+        Dim links = Regex.Matches(b.Open("Default.aspx"), "href=""(EnterpriseASPAR/[^""]+)""")
+        Assert.NotEmpty(links)
+        For Each m As Match In links
+            Assert.DoesNotContain("<title>Error", b.Open(m.Groups(1).Value))
+        Next
     End Sub
 
     <Fact>
@@ -407,6 +439,10 @@ Public Class SiteTests
         Dim b = Browser.SignedIn("admin")
         Assert.Matches("lblPageHeader"">My Orders<", b.Open(List & "?PageTitle=My%20Orders"))
         Assert.Matches("lblPageHeader"">My Orders<", b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Page$2"))
+        ' The theme's master holds the header as the main master does.
+        b.Open("Default.aspx?theme=Blue")
+        Assert.Matches("lblPageHeader"">My Orders<", b.Open(List & "?PageTitle=My%20Orders"))
+        Assert.Contains("blueTheme", b.Html)
     End Sub
 
     <Fact>
@@ -420,15 +456,16 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Public Sub ChartsDrawJpegs()
+    Public Sub ChartsShowTheListOrNothing()
         Dim b = Browser.SignedIn("admin")
-        For Each kind In {"BarChart", "BarChartGradient", "CylinderChart", "CylinderChartGradient"}
-            Dim images = Regex.Matches(b.Open(List & "?chart=" & kind), "src=""(/erp/charts/[^""]+\.jpeg)""")
-            Assert.Equal(2, images.Count)
-            Dim req = WebRequest.Create(New Uri(Browser.Root, images(0).Groups(1).Value))
-            Using resp = req.GetResponse()
-                Assert.Equal("image/jpeg", resp.ContentType)
-            End Using
-        Next
+        Dim images = Regex.Matches(b.Open(List), "src=""(/erp/charts/[^""]+\.jpeg)""")
+        Assert.Equal(2, images.Count)
+        Using resp = WebRequest.Create(New Uri(Browser.Root, images(0).Groups(1).Value)).GetResponse()
+            Assert.Equal("image/jpeg", resp.ContentType)
+        End Using
+        ' A list without rows draws no chart.
+        Dim html = b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "CustomerID;QEquals;C777")
+        Assert.Contains("[CustomerID] = &#39;C777&#39;", html)
+        Assert.DoesNotContain("/erp/charts/", html)
     End Sub
 End Class

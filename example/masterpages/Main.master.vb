@@ -17,6 +17,12 @@ Public Class MainMaster
         End If
     End Sub
 
+    ''' <summary>Under Mono ExpandDepth applies on the first request only: a postback expands the bound
+    ''' tree itself, so its nodes populate (and are translated) again.</summary>
+    Protected Sub TreeViewMenu_DataBound(ByVal sender As Object, ByVal e As EventArgs)
+        If IsPostBack Then DirectCast(sender, TreeView).ExpandAll()
+    End Sub
+
     Private Sub Page_PreRender(ByVal sender As Object, ByVal e As EventArgs) Handles Me.PreRender
         cmbLanguage.SelectedValue = EnterpriseASPClient.Core.PageBase.Language.ToString()
     End Sub

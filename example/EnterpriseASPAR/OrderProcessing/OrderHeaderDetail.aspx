@@ -6,7 +6,7 @@
     <span id="lockInfo"><%= LockInfo %></span>
     <erp:ClientCallbackControl ID="Callbacks1" runat="server">
         <erp:MemorizeCallbackLink Source="ActionPanel1:Memorize" Target="chkMemorize" DataFieldSource="Memorize" />
-        <erp:CallbackLink Source="txtCustomerID" DataFieldSource="CustomerID" DataFieldTarget="CustomerName;CustomerPhone" Target="txtCustomerName;lblCustomerPhone" />
+        <erp:CallbackLink Source="txtCustomerID" DataFieldSource="CustomerID" DataFieldTarget="CustomerName;CustomerPhone;CustomerPhone" Target="txtCustomerName;lblCustomerPhone;txtCustomerPhone" />
         <erp:CallbackLink Source="chkPosted" DataFieldSource="Posted" DataFieldTarget="Posted;Total" Target="lblPosted;txtTotal" />
     </erp:ClientCallbackControl>
     <asp:DetailsView ID="dvOrder" runat="server" DataSourceID="dsOrder" DataMember="OrderHeader" AutoGenerateRows="false"
@@ -59,8 +59,8 @@
             <asp:GridView ID="gvLines" runat="server" DataSourceID="dsOrder" DataMember="OrderDetail" AutoGenerateColumns="false"
                 DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,LineNumber">
                 <Columns>
-                    <asp:CommandField ShowEditButton="true" ButtonType="Image" EditImageUrl="~/images/sortup.gif" UpdateImageUrl="~/images/sortup.gif" CancelImageUrl="~/images/sortdown.gif" />
-                    <asp:CommandField ShowDeleteButton="true" ButtonType="Image" DeleteImageUrl="~/images/sortdown.gif" />
+                    <asp:CommandField ShowEditButton="true" ButtonType="Image" EditImageUrl="~/images/edit.gif" UpdateImageUrl="~/images/update.gif" CancelImageUrl="~/images/cancel.gif" />
+                    <asp:CommandField ShowDeleteButton="true" ButtonType="Image" DeleteImageUrl="~/images/delete.gif" />
                     <erp:ChildLinkField Text="Open line" TargetUrl="OrderDetailDetail.aspx" />
                     <asp:BoundField DataField="LineNumber" HeaderText="Line" ReadOnly="true" />
                     <asp:BoundField DataField="ItemID" HeaderText="Item" />

@@ -4,7 +4,7 @@
     <erp:FormTree ID="FormTree1" runat="server" />
     <erp:ActionPanel ID="ActionPanel1" runat="server" Actions="PostAll" />
     <erp:ShowSearchButton ID="btnShowSearch" runat="server" SearchPanelID="spOrders" />
-    <erp:SearchPanel ID="spOrders" runat="server" GridID="gvOrders" />
+    <erp:SearchPanel ID="spOrders" runat="server" GridID="gvOrders" Visible="false" />
     <asp:GridView ID="gvOrders" runat="server" DataSourceID="dsOrders" DataMember="OrderHeader" AutoGenerateColumns="false"
         AllowPaging="true" AllowSorting="true" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber">
         <Columns>

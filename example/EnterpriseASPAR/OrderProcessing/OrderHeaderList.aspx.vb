@@ -1,8 +1,9 @@
+Imports System.Drawing
 Imports System.Web.UI.WebControls
 Imports EnterpriseASPClient.Controls
 Imports EnterpriseASPClient.Core
 
-''' <summary>The order list: page commands go to the data source; the charts draw the listed totals (?chart= picks the bar chart's type).</summary>
+''' <summary>The order list: page commands go to the data source; the charts draw the listed totals in a few colours (?chart= picks the bar chart's type).</summary>
 Public Class OrderHeaderListPage
     Inherits PageBase
 
@@ -21,7 +22,9 @@ Public Class OrderHeaderListPage
         For Each chart As ControlBase In New ControlBase() {barTotals, pieTotals}
             chart.PhysicalPath = Server.MapPath("~/charts") & "/"
             chart.VirtualPath = ResolveUrl("~/charts/")
-            chart.DataSource = dsOrders.DataView
+            chart.Colors = New Color() {Color.SteelBlue, Color.IndianRed, Color.SeaGreen, Color.Goldenrod, Color.MediumPurple}
+            ' A chart needs at least one value (DBDynaImageControl.SetMaxMin).
+            If dsOrders.DataView.Count > 0 Then chart.DataSource = dsOrders.DataView
         Next
     End Sub
 End Class
