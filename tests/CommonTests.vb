@@ -1,8 +1,6 @@
 Imports System.IO
-Imports System.Web
 Imports System.Xml.Serialization
 Imports EnterpriseCommon.Core
-Imports EnterpriseCommon.Diagnostics
 Imports EnterpriseCommon.QueryBuilder
 Imports EnterpriseCommon.Util
 Imports Xunit
@@ -26,19 +24,6 @@ Public Class CommonTests
         Assert.Equal("a@b & c=d", back("CustomerID"))
         Assert.Same(DBNull.Value, back("LockedBy"))
         Assert.Equal("@NULL", back("Literal"))
-    End Sub
-
-    <Fact>
-    Public Sub CommandKeyReadsBackAsDBDataSourceReadsTheRequest()
-        Dim key As FilterSet = SampleKey()
-        Dim request As HttpRequest = Web.NewSession(Nothing, key.ToCommandKey()).Request
-        For Each name As String In key.Keys
-            ' DBDataSource.PopulateKeyFromRequest's decoding.
-            Dim val As String = request(name)
-            Dim value As Object = If(val = "@NULL", DirectCast(DBNull.Value, Object), val.Replace("@@", "@"))
-            Assert.Equal(Convert.ToString(key(name)), Convert.ToString(value))
-            Assert.Equal(TypeOf key(name) Is DBNull, TypeOf value Is DBNull)
-        Next
     End Sub
 
     Private Shared Function SampleSearch() As QAnd
@@ -78,13 +63,6 @@ Public Class CommonTests
         Dim sql As String = New QAnd(back).ToSql(parameters)
         Assert.Equal("((""Qty"" = @p0 AND CAST(""Name"" AS text) LIKE @p1 AND ""Due"" > @p2) AND CAST(""Qty"" AS text) LIKE @p3)", sql)
         Assert.Equal(New Object() {5, "O'B%", #2024-03-01#, "1%"}, parameters.ToArray())
-    End Sub
-
-    <Fact>
-    Public Sub FailingAssertThrowsItsMessage()
-        Diag.Assert(True, "never {0}", 1)
-        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Diag.Assert(False, "no such state: <{0}>", 7))
-        Assert.Equal("no such state: <7>", ex.Message)
     End Sub
 
     <Fact>

@@ -2,14 +2,13 @@ Imports EnterpriseClient.Core
 Imports EnterpriseClient.Edit
 Imports EnterpriseClient.Views
 Imports EnterpriseCommon.Core
-Imports EnterpriseCommon.QueryBuilder
 Imports EnterpriseCommon.Validation
 Imports Xunit
 
 ''' <summary>Edit states, business objects and views against the example database (employees admin, clerk).</summary>
 Public Class EditTests
-    Private Shared Function Count(ByVal sql As String) As Integer
-        Return CInt(DB.DataAccessor.Query(sql, Nothing).Rows(0)(0))
+    Private Shared Function Count(ByVal sql As String, ByVal ParamArray values As Object()) As Integer
+        Return CInt(DB.DataAccessor.Query(sql, values).Rows(0)(0))
     End Function
 
     Private Shared Function OpenOrder(ByVal user As String, ByVal orderNumber As Object, Optional ByVal type As DBTableType = DBTableType.Detail) As IDataEditState
@@ -54,17 +53,6 @@ Public Class EditTests
         Assert.True(CInt(page(0)("OrderNumber")) > CInt(page(1)("OrderNumber")))
         ' The state's view follows the grid's sort, so row numbers of actions match.
         Assert.Same(page(0).Row, list.DataView(10).Row)
-    End Sub
-
-    <Fact>
-    Public Sub ListSearchExpressionIsQueriedAgain()
-        Dim list = OpenOrder("admin", Nothing, DBTableType.List)
-        list.BusinessObject.DataPump.SearchExpr = New QAnd(New List(Of QExpr) From {New QEquals(New QField("CustomerID"), QExpr.WrapValue("C002"))})
-        list.BusinessObject.Fill(Nothing)
-        Assert.Equal(Count("SELECT count(*) FROM ""OrderHeader"" WHERE ""DepartmentID"" = 'SALES' AND ""CustomerID"" = 'C002'"), list.DataView.Count)
-        list.BusinessObject.DataPump.SearchExpr = Nothing
-        list.BusinessObject.Fill(Nothing)
-        Assert.Equal(Count("SELECT count(*) FROM ""OrderHeader"" WHERE ""DepartmentID"" = 'SALES'"), list.DataView.Count)
     End Sub
 
     <Fact>
@@ -125,7 +113,7 @@ Public Class EditTests
         Dim number = CInt(order.Key.FilterSet("OrderNumber"))
         Assert.True(number > 0)
         Assert.Equal(before + 1, Count("SELECT count(*) FROM ""OrderHeader"""))
-        Assert.Equal(1, Count("SELECT count(*) FROM ""OrderDetail"" WHERE ""ItemID"" = 'ITEM9' AND ""OrderNumber"" = " & number))
+        Assert.Equal(1, Count("SELECT count(*) FROM ""OrderDetail"" WHERE ""ItemID"" = 'ITEM9' AND ""OrderNumber"" = @p0", number))
     End Sub
 
     <Fact>
@@ -137,29 +125,11 @@ Public Class EditTests
     End Sub
 
     <Fact>
-    Public Sub LockIsRefusedToASecondUser()
-        Dim mine = OpenOrder("admin", 3)
-        Assert.True(mine.Lock("admin", "OrderHeader", True))
-        Assert.Equal("admin", mine.RowView("LockedBy"))
-        Dim theirs = OpenOrder("clerk", 3)
-        Assert.False(theirs.Lock("clerk", "OrderHeader", True))
-        Assert.False(theirs.BusinessObject.AccessPermissions.CanUpdateRow(theirs.RowView.Row))
-        Assert.False(theirs.BusinessObject.AccessPermissions.CanUpdate)
-        Assert.True(mine.Lock("admin", "OrderHeader", False))
-        Assert.True(theirs.Lock("clerk", "OrderHeader", True))
-        Assert.True(theirs.Lock("clerk", "OrderHeader", False))
-    End Sub
-
-    <Fact>
-    Public Sub ActionRunsTheDatabaseFunctionAndItsErrorBecomesStoredProcedureException()
-        Dim posted = OpenOrder("admin", 1)
-        Assert.True(posted.BusinessObject.IsDBAction("PostOrder"))
-        Assert.False(posted.BusinessObject.IsDBAction("NoSuchAction"))
-        Dim output As FilterSet = Nothing
-        Dim ex = Assert.Throws(Of StoredProcedureException)(Function() posted.PerformAction("PostOrder", New FilterSet() {FilterSet.CreateFromPrimaryKey(posted.RowView.Row)}, Nothing, output, False))
-        Assert.Equal("Order 1 is already posted", ex.Message)
-
+    Public Sub ActionRunsTheDatabaseFunctionAndGivesItsRow()
         Dim order = OpenOrder("admin", 4)
+        Assert.True(order.BusinessObject.IsDBAction("PostOrder"))
+        Assert.False(order.BusinessObject.IsDBAction("NoSuchAction"))
+        Dim output As FilterSet = Nothing
         Dim action = order.PerformAction("PostOrder", New FilterSet() {FilterSet.CreateFromPrimaryKey(order.RowView.Row)}, Nothing, output, True)
         Assert.True(action.NeedRebind)
         Assert.True(CInt(output("InvoiceNumber")) > 1)

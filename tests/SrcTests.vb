@@ -267,6 +267,13 @@ Public Class SrcTests
         Dim added As CallbackLink = callbacks.GetCallback(name)
         Assert.Same(added, callbacks.GetCallback(name))
         Assert.Equal({"txtCity", "txtName"}, callbacks.Callbacks.Cast(Of CallbackLink)().Select(Function(l) l.Target))
+        ' The editor of a <%$ Translation: Orders %> expression edits and evaluates its text as typed.
+        Dim editor As New TranslationExpressionEditor()
+        Dim sheet = DirectCast(editor.GetExpressionEditorSheet(" Orders ", context), TranslationExpressionEditorSheet)
+        Assert.Equal(" Orders ", sheet.GetExpression())
+        sheet.Text = "Order lines"
+        Assert.Equal("Order lines", sheet.GetExpression())
+        Assert.Equal(" Orders ", editor.EvaluateExpression(" Orders ", Nothing, GetType(String), context))
     End Sub
 
     ''' <summary>The property grid's context; the converters read only its design container.</summary>

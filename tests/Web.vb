@@ -26,8 +26,8 @@ Public Module Web
     End Sub
 
     ''' <summary>Makes HttpContext.Current a new request of a new session; userName Nothing is signed out.</summary>
-    Public Function NewSession(ByVal userName As String, Optional ByVal query As String = "") As HttpContext
-        Dim ctx As New HttpContext(New HttpRequest("Default.aspx", "http://127.0.0.1/Default.aspx", query), New HttpResponse(New StringWriter()))
+    Public Function NewSession(ByVal userName As String) As HttpContext
+        Dim ctx As New HttpContext(New HttpRequest("Default.aspx", "http://127.0.0.1/Default.aspx", ""), New HttpResponse(New StringWriter()))
         SessionStateUtility.AddHttpSessionStateToContext(ctx, New HttpSessionStateContainer(Guid.NewGuid().ToString(), New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         If userName IsNot Nothing Then ctx.User = New GenericPrincipal(New GenericIdentity(userName, "Forms"), New String() {})
         HttpContext.Current = ctx

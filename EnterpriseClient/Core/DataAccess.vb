@@ -104,10 +104,7 @@ Namespace Core
             Dim values As New List(Of Object) From {userName}
             Dim where As String = KeyCondition(key, values)
             If bLock Then
-                Dim t As DataTable = Query(String.Format("UPDATE {0} SET ""LockedBy"" = @p0, ""LockTS"" = now() WHERE {1} AND (""LockedBy"" IS NULL OR ""LockedBy"" = @p0) RETURNING 1", QuoteName(tableName), where), values)
-                If t.Rows.Count > 0 Then Return True
-                ' No row updated: held by another user, unless the row is not in the database at all.
-                Return Query(String.Format("SELECT 1 FROM {0} WHERE {1}", QuoteName(tableName), where), values).Rows.Count = 0
+                Return Query(String.Format("UPDATE {0} SET ""LockedBy"" = @p0, ""LockTS"" = now() WHERE {1} AND (""LockedBy"" IS NULL OR ""LockedBy"" = @p0) RETURNING 1", QuoteName(tableName), where), values).Rows.Count > 0
             End If
             Query(String.Format("UPDATE {0} SET ""LockedBy"" = NULL, ""LockTS"" = NULL WHERE {1} AND ""LockedBy"" = @p0 RETURNING 1", QuoteName(tableName), where), values)
             Return True

@@ -5,6 +5,7 @@ Imports EnterpriseCommon.Core
 Imports EnterpriseCommon.Meta
 Imports EnterpriseCommon.QueryBuilder
 Imports EnterpriseCommon.Security
+Imports EnterpriseCommon.Util
 
 Namespace Edit
     ''' <summary>The data of one business object: a DataSet with a table per table of the object, filled
@@ -152,19 +153,11 @@ Namespace Edit
 
         ''' <summary>Rows of the table whose columns equal every value (deleted rows by their original values).</summary>
         Friend Shared Function FindRows(ByVal table As DataTable, ByVal values As IDictionary(Of String, Object), ByVal includeDeleted As Boolean) As List(Of DataRow)
-            Dim typedValues As Dictionary(Of String, Object) = Typed(table, values)
             Dim result As New List(Of DataRow)
             For Each row As DataRow In table.Rows
-                Dim version As DataRowVersion = DataRowVersion.Current
-                If row.RowState = DataRowState.Deleted Then
-                    If Not includeDeleted Then Continue For
-                    version = DataRowVersion.Original
-                End If
-                Dim match As Boolean = True
-                For Each pair As KeyValuePair(Of String, Object) In typedValues
-                    If Not Object.Equals(row(pair.Key, version), pair.Value) Then match = False
-                Next
-                If match Then result.Add(row)
+                Dim deleted As Boolean = row.RowState = DataRowState.Deleted
+                If deleted AndAlso Not includeDeleted Then Continue For
+                If DataHelper.Matches(row, values, If(deleted, DataRowVersion.Original, DataRowVersion.Current)) Then result.Add(row)
             Next
             Return result
         End Function

@@ -20,21 +20,23 @@ Namespace Util
         ''' column's type), or Nothing; with throwIfMissing a missing row throws KeyNotFoundException.</summary>
         Public Shared Function FindRowView(ByVal view As DataView, ByVal criteria As IDictionary(Of String, Object), ByVal throwIfMissing As Boolean) As DataRowView
             For Each rowView As DataRowView In view
-                Dim match As Boolean = True
-                For Each pair As KeyValuePair(Of String, Object) In criteria
-                    Dim value As Object = pair.Value
-                    If Not TypeOf value Is DBNull Then
-                        value = Convert.ChangeType(value, view.Table.Columns(pair.Key).DataType, CultureInfo.InvariantCulture)
-                    End If
-                    If Not Object.Equals(rowView(pair.Key), value) Then
-                        match = False
-                        Exit For
-                    End If
-                Next
-                If match Then Return rowView
+                If Matches(rowView.Row, criteria, rowView.RowVersion) Then Return rowView
             Next
             If throwIfMissing Then Throw New KeyNotFoundException("no row matches the criteria")
             Return Nothing
+        End Function
+
+        ''' <summary>True when the row's values of the version equal every criteria value (converted to the
+        ''' column's type; Nothing and DBNull alike).</summary>
+        Public Shared Function Matches(ByVal row As DataRow, ByVal criteria As IDictionary(Of String, Object), ByVal version As DataRowVersion) As Boolean
+            For Each pair As KeyValuePair(Of String, Object) In criteria
+                Dim value As Object = If(pair.Value, DBNull.Value)
+                If Not TypeOf value Is DBNull Then
+                    value = Convert.ChangeType(value, row.Table.Columns(pair.Key).DataType, CultureInfo.InvariantCulture)
+                End If
+                If Not Object.Equals(row(pair.Key, version), value) Then Return False
+            Next
+            Return True
         End Function
 
         ''' <summary>The value as an Integer, or defaultValue when it is not an integer.</summary>

@@ -256,19 +256,13 @@ Namespace Core
          End If
       End Sub
 
-      Private m_WiredViews As New List(Of DataBoundControl)
-
       ''' <summary>
-      ''' Attaches a view's handlers once, however often WireViews runs: the update and mode
-      ''' handlers of a DetailsView or FormView, and for a GridView bound to a DBDataSource that
-      ''' data source's grid handlers, with validation forced on its button fields.
+      ''' Attaches a view's handlers: the update and mode handlers of a DetailsView or FormView,
+      ''' and for a GridView bound to a DBDataSource that data source's grid handlers, with
+      ''' validation forced on its button fields.
       ''' </summary>
       Private Sub WireEventsVisit(ByVal view As DataBoundControl)
          Diag.Trace(view.ID)
-         If m_WiredViews.Contains(view) Then
-            Exit Sub
-         End If
-         m_WiredViews.Add(view)
 
          If TypeOf view Is DetailsView Then
             Dim details As DetailsView = DirectCast(view, DetailsView)
