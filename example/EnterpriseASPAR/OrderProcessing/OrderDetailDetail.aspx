@@ -15,7 +15,7 @@
             <asp:BoundField DataField="Quantity" HeaderText="Qty" />
         </Fields>
     </asp:DetailsView>
-    <erp:WarehouseSelector ID="whSelector" runat="server" TargetURL="WarehousePopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" />
+    <erp:WarehouseSelector ID="whSelector" runat="server" TargetURL="WarehousePopup.aspx" ButtonText="..." PopupHeightPx="300" PopupWidthPx="400" AutoPostBack="true" />
     <asp:FormView ID="fvLine" runat="server" DataSourceID="dsLine" DataMember="OrderDetail" DataKeyNames="CompanyID,DivisionID,DepartmentID,OrderNumber,LineNumber">
         <ItemTemplate><span id="lineWarehouse"><%# Eval("WarehouseID") %>/<%# Eval("WarehouseBinID") %></span></ItemTemplate>
         <EditItemTemplate>
