@@ -12,7 +12,7 @@ Namespace Edit
     ''' from the database and written back in one transaction. States of the same object share it.</summary>
     Public Class BusinessObject
         ''' <summary>ExtendedProperties flag of a NOT NULL column without a database default.</summary>
-        Friend Const Required As String = "Required"
+        Private Const Required As String = "Required"
 
         Private ReadOnly m_Info As ObjectInfo
         Private ReadOnly m_Pending As New List(Of KeyValuePair(Of DataRow, String))
@@ -221,10 +221,15 @@ Namespace Edit
             Return row
         End Function
 
+        ''' <summary>True for a NOT NULL column without a database default.</summary>
+        Friend Shared Function IsRequired(ByVal column As DataColumn) As Boolean
+            Return CBool(If(column.ExtendedProperties(Required), False))
+        End Function
+
         ''' <summary>The first NOT NULL column (without a database default) the row leaves empty, or Nothing.</summary>
         Friend Shared Function MissingRequired(ByVal row As DataRow) As DataColumn
             For Each c As DataColumn In row.Table.Columns
-                If CBool(If(c.ExtendedProperties(Required), False)) AndAlso (TypeOf row(c) Is DBNull OrElse Convert.ToString(row(c)) = "") Then Return c
+                If IsRequired(c) AndAlso (TypeOf row(c) Is DBNull OrElse Convert.ToString(row(c)) = "") Then Return c
             Next
             Return Nothing
         End Function

@@ -174,7 +174,7 @@ Namespace Views
                 Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
                     Throw New ArgumentException(String.Format("'{0}' is not a valid value for {1}.", entry.Value, column.ColumnName))
                 End Try
-                If Not BO.SupressValidation AndAlso TypeOf converted(column) Is DBNull AndAlso CBool(If(column.ExtendedProperties(BusinessObject.Required), False)) Then
+                If Not BO.SupressValidation AndAlso TypeOf converted(column) Is DBNull AndAlso BusinessObject.IsRequired(column) Then
                     Throw New ValidationException(String.Format("The field {0} is required.", column.ColumnName))
                 End If
             Next
