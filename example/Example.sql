@@ -193,6 +193,8 @@ INSERT INTO "Translations" ("Language", "ObjID", "Text") VALUES
     ('de_DE', 'Memorize', 'Merken'),
     ('de_DE', 'UnMemorize', 'Nicht merken'),
     ('de_DE', 'Post selected', 'Markierte buchen'),
-    ('de_DE', 'New order', 'Neuer Auftrag');
+    ('de_DE', 'New order', 'Neuer Auftrag'),
+    ('de_DE', 'Show Search', 'Suche anzeigen'),
+    ('de_DE', 'Hide Search', 'Suche ausblenden');
 INSERT INTO "AccessPermissions" ("EmployeeID", "ObjectName", "CanInsert", "CanUpdate", "CanDelete")
 VALUES ('admin', 'WarehouseBins', false, false, false);

@@ -46,6 +46,13 @@ Public Class SrcTests
             End Using
         Next
         Assert.Equal(5, Directory.GetFiles(dir, "*.jpeg").Length)
+        ' A bar chart lower than 25 pixels still has a grid line to draw its values on.
+        Dim low As New BarChart With {.DataSource = t.DefaultView, .DataTextField = "Name", .DataValueField = "Amount", .ImageHeight = 20, .PhysicalPath = dir}
+        Assert.True(Threading.Tasks.Task.Run(Sub() Render(low)).Wait(30000), "a low chart is drawn")
+        ' The designer's defaults are the paths of a new chart, so a path typed in is written to the markup.
+        For Each name As String In {"PhysicalPath", "VirtualPath"}
+            Assert.False(ComponentModel.TypeDescriptor.GetProperties(GetType(BarChart))(name).ShouldSerializeValue(New BarChart()), name)
+        Next
         ' Without a data source nothing is drawn or written.
         Assert.Equal("", Render(New PieChart With {.PhysicalPath = dir}))
         Directory.Delete(dir, True)
@@ -90,6 +97,9 @@ Public Class SrcTests
             "{ name: 'HELP', image: '', url: '/erp/h.aspx', target: '' } ]", menu.ToJSON(New Mapper()))
         Assert.Equal("[ { name: 'ORDER LIST', image: '', url: '/erp/o.aspx', target: 'main' } ]", menu.Nodes(0).ToJSON(New Mapper()))
         Assert.Equal("[]", menu.Nodes(1).ToJSON(New Mapper()))
+        ' The site's own mapper resolves "~/" against the application path, here the site root.
+        System.Web.HttpContext.Current = New System.Web.HttpContext(New System.Web.Hosting.SimpleWorkerRequest("/", AppDomain.CurrentDomain.BaseDirectory, "Default.aspx", "", New StringWriter()))
+        Assert.Equal("/o.aspx", New MenuMapper(MenuKind.Main).GetRealUrl("~/o.aspx"))
     End Sub
 
     <Fact>
@@ -116,6 +126,9 @@ Public Class SrcTests
         Assert.Equal("1.5", JsHelper.ToJs(1.5D))
         Assert.Equal("'a\'b\\c\t\r\n\x07""'", JsHelper.ToJs("a'b\c" & vbTab & vbCrLf & ChrW(7) & """"))
         Assert.Equal("'x'", JsHelper.ToJs("x"c))
+        ' Text stays text, even when it reads as a number; "<" cannot close the script block.
+        Assert.Equal("'1,234'", JsHelper.ToJs("1,234"))
+        Assert.Equal("'1 \x3c 2'", JsHelper.ToJs("1 < 2"))
         ' An unsupported type is reported and becomes null.
         Assert.Equal("null", JsHelper.ToJs(New DateTime(2020, 1, 2)))
         Assert.Equal("{ id: 5, text: 'x' }", JsHelper.ToJsObject("id", 5, "skip", Nothing, "text", "x"))
@@ -147,6 +160,7 @@ Public Class SrcTests
         grid.Columns.Add(New CommandField With {.ButtonType = ButtonType.Image, .ShowDeleteButton = True, .DeleteImageUrl = "d.gif"})
         Dim post As New ButtonField With {.CommandName = "action:Post", .CausesValidation = False}
         grid.Columns.Add(post)
+        grid.Columns.Add(New CommandField With {.ButtonType = ButtonType.Link, .ShowEditButton = True, .ShowDeleteButton = True})
         page.Controls.Add(grid)
         Dim t As New DataTable()
         t.Columns.Add("OrderNumber", GetType(String))
@@ -164,6 +178,12 @@ Public Class SrcTests
         GridHelper.DisableDelete(grid.Rows(1))
         Assert.False(CellButton(grid.Rows(1), 1).Enabled)
         Assert.True(CellButton(grid.Rows(1), 0).Enabled)
+        ' Link buttons, edit and delete in one field: each guard takes its own button.
+        Dim links = Function(row As GridViewRow) row.Cells(3).Controls.OfType(Of WebControl)().Where(Function(c) TypeOf c Is IButtonControl).ToArray()
+        Assert.False(links(grid.Rows(1))(1).Enabled)
+        Assert.True(links(grid.Rows(1))(0).Enabled)
+        Assert.Equal("if(!confirm('Are you sure?')) return false;", links(grid.Rows(0))(1).Attributes("onclick"))
+        Assert.Equal("alert('No edit here'); return false;", links(grid.Rows(1))(0).Attributes("onclick"))
 
         Assert.Same(t.Rows(1), GridHelper.GetDataRowView(grid, grid.Rows(1), t.DefaultView).Row)
         Assert.Null(GridHelper.GetDataRowView(grid, grid.HeaderRow, t.DefaultView))
@@ -181,8 +201,29 @@ Public Class SrcTests
         Dim link As New CallbackLink With {.Source = "chkMemo", .Target = "lblMemo"}
         link.RegisterScript(page)
         Assert.Contains("'chkMemo:' + document.getElementById('chkMemo').checked", box.Attributes("onchange"))
+        ' A memorize link whose panel has no such button sets up nothing.
+        page.Controls.Add(New ActionPanel With {.ID = "ActionPanel1", .Actions = "__Edit"})
+        Dim memo As New MemorizeCallbackLink With {.Source = "ActionPanel1:Memorize", .Target = "chkMemo"}
+        memo.RegisterScript(page)
+        Assert.False(page.ClientScript.IsClientScriptBlockRegistered(GetType(String), "memorize_callback_handler"))
+        ' A copy of the links keeps the column a list callback returns.
+        Dim links As New CallbackLinkCollection()
+        links.Add(New CallbackLink With {.Source = "cmbWarehouse", .DataViewTarget = "OrderDetail.Bins", .DataFieldTarget = "WarehouseID", .ValueMemberTarget = "WarehouseBinID"})
+        Assert.Equal("WarehouseBinID", links.Clone()(0).ValueMemberTarget)
         Dim master As New MasterPageBase()
         Assert.Same(master.Translator, master.Translator)
+    End Sub
+
+    <Fact>
+    Public Sub IdleSignalReachesTheBusinessObjectsOfItsOwnSessionOnly()
+        Web.NewSession(Nothing)
+        Dim first As New ASPIdleManager(), firstIdle As Integer
+        AddHandler first.Idle, Sub() firstIdle += 1
+        Web.NewSession(Nothing)
+        Dim second As New ASPIdleManager(), secondIdle As Integer
+        AddHandler second.Idle, Sub() secondIdle += 1
+        ASPIdleManager.SignalIdleState()
+        Assert.Equal({0, 1}, {firstIdle, secondIdle})
     End Sub
 
     ''' <summary>Renders its buttons without the server form that the host's page markup has.</summary>
@@ -220,11 +261,13 @@ Public Class SrcTests
         page.Controls.Add(New HtmlControls.HtmlForm With {.ID = "form1"})
         OnLoadActions.Alert(page, "it's done")
         OnLoadActions.Redirect(page, "Report.aspx?id=7")
+        OnLoadActions.Redirect(page, "Report.aspx?name=O'Brien")
         ASPError.ShowModal("Not allowed", page)
         ASPError.ShowError(New EnterpriseCommon.Core.ErrorBase(EnterpriseCommon.Core.ErrorKind.User, "Bad date"), page)
         Dim html As String = Render(page)
         Assert.Contains("<script>addOnLoadAlert('it\'s done');</script>", html)
         Assert.Contains("<script>window.open('Report.aspx?id=7')</script>", html)
+        Assert.Contains("<script>window.open('Report.aspx?name=O\'Brien')</script>", html)
         Assert.Contains("<script>addOnLoadAlert('Not allowed');</script>", html)
         Assert.Contains("<script>addOnLoadAlert('Bad date');</script>", html)
         ' Application errors, and errors without a page, are kept for the error page with where they happened.

@@ -96,6 +96,7 @@ Namespace Controls
             g.FillRectangle(LGBrush, 0, Convert.ToInt32(ellipseHeight / 2), mWidth, mHeight - ellipseHeight)
             '----------Gradient Change Here
             Dim GradientRect2 As New Rectangle(0, 0, mWidth, ellipseHeight)
+            LGBrush.Dispose()
             LGBrush = New LinearGradientBrush(GradientRect2, mBarColor, Color.Black, LinearGradientMode.ForwardDiagonal)
             'Top Ellipse
             g.FillEllipse(LGBrush, 0, 0, mWidth - 1, ellipseHeight)

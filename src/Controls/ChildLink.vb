@@ -428,9 +428,7 @@ Namespace Controls
         ' JumpToKey, which carries the whole key including EditMode and LookupRelationName.
         If Me.Target = "_blank" Then
           OnLoadActions.Redirect(page_, _
-              String.Format( _
                 Me.m_TargetUrl & "?" & targetDataKey.FilterSet.ToCommandKey() _
-              ) _
             )
         Else
           dataSource.JumpToKey( _

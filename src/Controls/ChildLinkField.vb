@@ -157,6 +157,12 @@ Namespace Controls
       CType(newField, ChildLinkField).ImageUrl = Me.ImageUrl
       CType(newField, ChildLinkField).Text = Me.Text
       CType(newField, ChildLinkField).Target = Me.Target
+      CType(newField, ChildLinkField).TableType = Me.TableType
+      CType(newField, ChildLinkField).TargetTable = Me.TargetTable
+      CType(newField, ChildLinkField).TargetObjectName = Me.TargetObjectName
+      CType(newField, ChildLinkField).IsTransactionLink = Me.IsTransactionLink
+      CType(newField, ChildLinkField).IsHistory = Me.IsHistory
+      CType(newField, ChildLinkField).External = Me.External
       MyBase.CopyProperties(newField)
     End Sub
 

@@ -41,7 +41,7 @@ Namespace Controls
         End Sub
 
         <Description("The physical path where the chart image will be stored")> _
-        <DefaultValue("c:\inetpub\wwwroot\charts\")> _
+        <DefaultValue("c:\inetpub\wwwroot\EnterpriseChartTest\")> _
          Public Property PhysicalPath() As String
             Get
                 Return m_physicalPath
@@ -52,7 +52,7 @@ Namespace Controls
         End Property
 
         <Description("The http path which will be appended with the generated image name for displaying in web pages")> _
-        <DefaultValue("http://localhost/charts/")> _
+        <DefaultValue("http://localhost/EnterpriseChartTest/")> _
         Public Property VirtualPath() As String
             Get
                 Return m_virtualPath
@@ -201,9 +201,12 @@ Namespace Controls
                 ' caller owns.
                 Image = GetChartImage()
                 ' A missing or unwritable folder makes Save throw, and the exception leaves Render
-                ' before any markup is written.
-                Image.Save(m_physicalPath & m_imageName, Drawing.Imaging.ImageFormat.Jpeg)
-                Image.Dispose()
+                ' before any markup is written, the image disposed.
+                Try
+                    Image.Save(m_physicalPath & m_imageName, Drawing.Imaging.ImageFormat.Jpeg)
+                Finally
+                    Image.Dispose()
+                End Try
                 Image = Nothing
             End If
             MyBase.RenderBeginTag(output)

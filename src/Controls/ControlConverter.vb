@@ -22,8 +22,9 @@ Namespace Controls
 			Try
 				Do While ctrllist.MoveNext()
 					Dim componentto As IComponent = CType(ctrllist.Current, IComponent)
-					Dim ctrl As Control = CType(componentto, Control)
-					' Components without an ID cannot be referenced by ID, so they are skipped.
+					Dim ctrl As Control = TryCast(componentto, Control)
+					' Components that are not controls, or have no ID, cannot be referenced by ID, so
+					' they are skipped.
 					If ctrl Is Nothing OrElse ctrl.ID Is Nothing OrElse ctrl.ID.Length = 0 Then
 						Continue Do
 					End If

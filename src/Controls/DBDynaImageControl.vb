@@ -106,8 +106,8 @@ Namespace Controls
 		Protected Overrides Sub DrawBackGround()
 
 			' Overrides any LineCount that was set. CType rounds half to even, so a height of 300
-			' gives 6 lines and a height of 125 gives 2.
-			mLineCount = CType(mHeight / 50, Integer)
+			' gives 6 lines and a height of 125 gives 2; below 75 there is one line.
+			mLineCount = Math.Max(1, CType(mHeight / 50, Integer))
 
 			Dim myPen As New Pen(Color.Black)
 			mBG = New Bitmap(mWidth, mHeight)

@@ -10,12 +10,12 @@ Namespace Controls
     ''' Shows the edit states from EditFacade.Root as a tree. Each node value is the state index as
     ''' text.
     ''' </summary>
-    <ToolboxData("<{0}:ChildLinkField runat=""server""/>")> _
+    <ToolboxData("<{0}:FormTree runat=""server""/>")> _
     Public Class FormTree
         Inherits CompositeControl
 
         Private m_Tree As TreeView
-        Private m_PageTranslator As New Core.PageTranslator
+        Private m_PageTranslator As Core.PageTranslator
         ' Mono's TreeView raises SelectedNodeChanged when a node's Selected is set in code, so the
         ' selection made at load is marked and not taken for the user's choice.
         Private m_Adjusting As Boolean

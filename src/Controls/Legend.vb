@@ -205,7 +205,8 @@ Namespace Controls
 
         ''' <summary>
         ''' Counts lines of mDrawInterval that fit after a 10-pixel start, then subtracts one. With
-        ''' height 200 and a 16-pixel line, 11 steps fit, so it returns 10.
+        ''' height 200 and a 16-pixel line, 11 steps fit, so it returns 10. A legend lower than two
+        ''' lines still takes one item a column (0), so DrawLegend's columns reach the last item.
         ''' </summary>
         Protected Function GetPossibleRowCount() As Integer
             Dim i As Integer = 10
@@ -219,7 +220,7 @@ Namespace Controls
                 i = i - mDrawInterval
                 Count = Count - 1
             End If
-            Return Count - 1 '- 1 because there's need to count title also and also begin counting from 0
+            Return Math.Max(0, Count - 1) '- 1 because there's need to count title also and also begin counting from 0
         End Function
 
         ''' <summary>

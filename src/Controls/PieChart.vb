@@ -194,6 +194,7 @@ Namespace Controls
             'Release the resources
             bgroundBrush.Dispose()
             bgroundBrush = Nothing
+            grp.Dispose()
             Return bitMap
 
             'Gets the starting angles and the sweep angles of the various pie

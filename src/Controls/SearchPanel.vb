@@ -94,10 +94,16 @@ Namespace Controls
                     Case "QLike"
                         clause = New QLike(New QStringCast(fld, Not IsRootSearch()), New QStringExpr(val & "%"))
                 End Select
+            Catch ex As Exception
+                ' A value that the column's type cannot take is told to the user; the search stays.
+                OnLoadActions.Alert(Page, New EnterpriseClient.Core.ClientError(ex).Message)
             Finally
                 Dim ds As DBDataSource = FindDataSource()
                 If (clause IsNot Nothing) Then
                     m_clauses.Add(clause)
+                End If
+                ' Without a new clause the stored ones still apply, as the expression shows them.
+                If m_clauses.Count > 0 Then
                     ApplySearch(New QAnd(m_clauses))
                 Else
                     ApplySearch(Nothing)

@@ -23,10 +23,10 @@ Namespace Controls
         Private m_SearchPanel As SearchPanel = Nothing
 
         Public Sub SetText(ByVal txt As String)
-            ' GetType Is matches PageBase itself only, not derived page types. Other pages show
+            ' On a PageBase page, or a page derived from it, txt is translated. Other pages show
             ' txt as passed.
-            If Me.Page IsNot Nothing AndAlso Me.Page.GetType Is GetType(EnterpriseASPClient.Core.PageBase) Then
-                Me.Text = CType(Me.Page, PageBase).Translator.Translate("ShowSearch", DesignMode)
+            If TypeOf Me.Page Is EnterpriseASPClient.Core.PageBase Then
+                Me.Text = CType(Me.Page, PageBase).Translator.Translate(txt, DesignMode)
             Else
                 Me.Text = txt
             End If
@@ -95,15 +95,15 @@ Namespace Controls
                                 "if(el.style.visibility == 'visible'){" & _
                                 "el.style.visibility = 'hidden';" & _
                                 "el.style.display = 'none';" & _
-                                "el1.innerText = '" & _
-                                            m_TranslatedShowSearchText & _
-                                "';}" & _
+                                "el1.innerText = " & _
+                                            JsHelper.ToJs(m_TranslatedShowSearchText) & _
+                                ";}" & _
                                 "else{" & _
                                 "el.style.visibility = 'visible';" & _
                                 "el.style.display = 'block';" & _
-                                "el1.innerText = '" & _
-                                m_TranslatedHideSearchText & _
-                                "';}}}"
+                                "el1.innerText = " & _
+                                JsHelper.ToJs(m_TranslatedHideSearchText) & _
+                                ";}}}"
 
                 ' The script is registered once per page type under one key, so several buttons
                 ' share the first registration's labels.

@@ -179,7 +179,7 @@ Namespace Controls
         Private Function GetItemID() As String
             Dim pg As PageBase = CType(Me.Page, PageBase)
             If pg.GetDataSource(Nothing, Nothing).RowView.Row.Table.Columns.Contains("ItemID") Then
-                Return "?ItemID=" & HttpUtility.HtmlEncode(pg.GetDataSource(Nothing, Nothing).RowView("ItemID").ToString())
+                Return "?ItemID=" & HttpUtility.UrlEncode(pg.GetDataSource(Nothing, Nothing).RowView("ItemID").ToString())
             Else
                 Return ""
             End If
@@ -198,17 +198,18 @@ Namespace Controls
 
         Protected Overrides Sub Render(ByVal output As HtmlTextWriter)
             ' Placeholders: {0} style, {1}-{3} text field, {4}/{5} button cell, {6}-{8} value
-            ' field, {9} css class, {10} height, {11}-{13} text field attributes, {14}-{17} select
-            ' ids and names, {18}/{19} options, {20}/{21} select onchange.
+            ' field, {9} css class, {10} height, {11}-{13} text field attributes ({12}, disabled, also
+            ' on both selects), {14}-{17} select ids and names, {18}/{19} options, {20}/{21} select
+            ' onchange.
             Const str As String = "<table style=""TABLE-LAYOUT: fixed; " _
                 & "DISPLAY: inline; VERTICAL-ALIGN: middle{0}""" _
                 & "cellpadding=""0"" cellspacing=""0"">" & vbCrLf _
                 & "<input type=""hidden"" id=""{1}"" name=""{2}"" {9} " _
                 & "style=""width: 100%{10}"" value=""{3}"" {11}{12}{13}></input>" _
                 & vbCrLf & "<tr>" & vbCrLf & _
-                "<td><select id=""{14}"" name=""{15}"" {9} style=""width: 100%{10}"" {20}>" & vbCrLf & _
+                "<td><select id=""{14}"" name=""{15}"" {9} style=""width: 100%{10}"" {20}{12}>" & vbCrLf & _
                 "{18}" & vbCrLf & "</select></td>" & vbCrLf & _
-                "<td><select id=""{16}"" name=""{17}"" {9} style=""width: 100%{10}"" {21}>" & vbCrLf & _
+                "<td><select id=""{16}"" name=""{17}"" {9} style=""width: 100%{10}"" {21}{12}>" & vbCrLf & _
                 "{19}" & vbCrLf & "</select></td>" & vbCrLf & _
                 "<td width=""{4}"">{5}</td></tr>" & _
                 "</table>" & vbCrLf & _

@@ -4,7 +4,7 @@ Imports EnterpriseClient.Core
 Namespace Core
 
     ''' <summary>
-    ''' Each call returns a new manager, and each one subscribes itself to the shared idle signal.
+    ''' Each call returns a new manager, and each one subscribes itself to its session's idle signal.
     ''' </summary>
     Public Class ASPIdleManagerFactory
         Implements IIdleManagerFactory

@@ -450,8 +450,8 @@ Namespace Core
 		End Property
 
 		''' <summary>
-		''' Each copy shares the same HostingControl. ValueMemberTarget and DisplayMemberTarget are
-		''' not passed to the constructor, so copies fall back to DataFieldTarget.
+		''' Each copy shares the same HostingControl, and keeps ValueMemberTarget and
+		''' DisplayMemberTarget.
 		''' </summary>
 		Public Function Clone() As CallbackLinkCollection
 
@@ -459,6 +459,8 @@ Namespace Core
 
 			For Each link As CallbackLink In Me
 				Dim newlink As New CallbackLink(link.Source, link.DataFieldTarget, link.DataViewTarget, link.DataViewSource, link.DataFieldSource, link.Target, link.HostingControl)
+				newlink.ValueMemberTarget = link.ValueMemberTarget
+				newlink.DisplayMemberTarget = link.DisplayMemberTarget
 				result.Add(newlink)
 			Next
 			Return result

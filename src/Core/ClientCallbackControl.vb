@@ -9,7 +9,7 @@ Imports System.Web.UI.Design.WebControls
 Namespace Core
   ''' <summary>
   ''' Extender that gives every control a Callback property in the designer, kept as CallbackLink
-  ''' entries persisted as inner markup.
+  ''' entries persisted as inner markup, directly under the control as the parser reads them.
   ''' </summary>
   <ToolboxData("<{0}:ClientCallbackControl runat=""server""/>"), _
    ParseChildren(True, "Callbacks"), _
@@ -18,7 +18,7 @@ Namespace Core
 
     Private _callbackLinkCollection As CallbackLinkCollection = New CallbackLinkCollection
 
-    <PersistenceModeAttribute(PersistenceMode.InnerProperty), _
+    <PersistenceModeAttribute(PersistenceMode.InnerDefaultProperty), _
     DesignerSerializationVisibility(DesignerSerializationVisibility.Content), _
     Browsable(False)> _
     Public ReadOnly Property Callbacks() As CallbackLinkCollection

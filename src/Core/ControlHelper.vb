@@ -10,11 +10,12 @@ Public Class ControlHelper
 
     ''' <summary>
     ''' Depth-first search that returns the first match at any depth, even inside nested naming
-    ''' containers. The container's own ID is not checked. Returns Nothing if no control matches.
+    ''' containers. The container's own ID is not checked. Returns Nothing if no control matches;
+    ''' an empty id matches no control, not one without an ID.
     ''' </summary>
     Public Shared Function GetControl(ByVal container As Control, ByVal id As String) As Control
         For Each c As Control In container.Controls
-            If c.ID = id Then Return c
+            If c.ID IsNot Nothing AndAlso c.ID = id Then Return c
             Dim inner As Control = GetControl(c, id)
             If inner IsNot Nothing Then Return inner
         Next

@@ -362,17 +362,16 @@ Namespace Core
             dataMember = dataMember.Substring(1)
          End If
 
-         ' The lock is attempted before the emptiness check, so an empty view is reached only
-         ' after the lock succeeds.
+         ' An empty view is refused before the lock, so refusing it leaves no lock behind.
+         If m_DataSource.IsViewEmpty(view.DataMember) Then
+            Return False
+         End If
+
          If Not m_DataSource.Lock(dataMember, True) Then
             OnLoadActions.Alert(view.Page, _
                                 DirectCast(view.Page, PageBase). _
                                    Translator. _
                                    Translate("Object is locked by other user"))
-            Return False
-         End If
-
-         If m_DataSource.IsViewEmpty(view.DataMember) Then
             Return False
          End If
 

@@ -482,8 +482,9 @@ Namespace Core
                                                              Optional ByVal needFlush As Boolean = True) As IAction
             Try
                 Dim action = m_State.PerformAction(name, keys, additionalParams, outputParams, needFlush)
-                ' An action that changed the data asks the page to bind its controls again.
-                If (action IsNot Nothing) AndAlso action.NeedRebind Then
+                ' An action that changed the data asks the page to bind its controls again (a
+                ' PageBase page; other pages bind as they do).
+                If (action IsNot Nothing) AndAlso action.NeedRebind AndAlso TypeOf Page Is PageBase Then
                     DirectCast(Page, PageBase).ForceRebind = True
                 End If
                 Return action

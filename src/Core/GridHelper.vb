@@ -28,9 +28,13 @@ Namespace Core
             Return DirectCast(ctrl, GridView)
         End Function
 
-        Private Shared Sub DisableCell(ByVal cell As TableCell)
+        ''' <summary>
+        ''' Disables the buttons of the action only, so a field that shows both edit and delete
+        ''' keeps the other one.
+        ''' </summary>
+        Private Shared Sub DisableCell(ByVal cell As TableCell, ByVal actionType As GridActionType)
             For Each ctrl As Control In cell.Controls
-                If TypeOf ctrl Is WebControl Then
+                If If(actionType = GridActionType.Delete, IsDeleteButton(ctrl), IsEditButton(ctrl)) Then
                     Dim webCtrl As WebControl = DirectCast(ctrl, WebControl)
                     webCtrl.Enabled = False
                 End If
@@ -58,7 +62,7 @@ Namespace Core
                 If TypeOf field Is CommandField AndAlso _
                    ShouldDisableField(DirectCast(field, CommandField), actionType) Then
 
-                    DisableCell(row.Cells(i))
+                    DisableCell(row.Cells(i), actionType)
                 End If
                 i += 1
             Next
@@ -138,71 +142,73 @@ Namespace Core
         End Function
 
         Private Shared Sub AddOnClickConfirmation(ByVal page As PageBase, ByVal control As Control)
-            ' Only ImageButtons get the prompt; link and push buttons are left unchanged.
+            Dim confirmScript As String
+            ' Returning false when the user declines cancels the click and its postback.
+            confirmScript = String.Format("if(!confirm({0})) return false;", _
+                                          JsHelper.ToJs(page.Translator.Translate("Are you sure?")))
+            SetOnClientClick(control, confirmScript)
+        End Sub
+
+        ''' <summary>
+        ''' Sets the script that runs before the button posts back: an ImageButton's OnClientClick,
+        ''' the onclick attribute of a link or push button.
+        ''' </summary>
+        Private Shared Sub SetOnClientClick(ByVal control As Control, ByVal script As String)
             If TypeOf control Is ImageButton Then
-                Dim confirmScript As String
-                ' Returning false when the user declines cancels the click and its postback.
-                confirmScript = String.Format("if(!confirm({0})) return false;", _
-                                              JsHelper.ToJs(page.Translator.Translate("Are you sure?")))
-                DirectCast(control, ImageButton).OnClientClick = confirmScript
+                DirectCast(control, ImageButton).OnClientClick = script
+            Else
+                DirectCast(control, WebControl).Attributes("onclick") = script
             End If
         End Sub
 
 
         Public Shared Sub AddDeleteConfirmation(ByVal page As PageBase, ByVal row As GridViewRow)
             For Each cell As TableCell In row.Cells
-                ' Only the first control in each cell is checked, so a delete button placed after
-                ' other controls is not found.
-                If cell.Controls.Count > 0 Then
-                    Dim button As Control = cell.Controls(0)
+                ' Every control of the cell is checked, as one field may show edit and delete.
+                For Each button As Control In cell.Controls
                     If IsDeleteButton(button) Then
                         AddOnClickConfirmation(page, button)
                     End If
-                End If
+                Next
             Next
         End Sub
 
         Public Shared Sub AddCantDeleteAlert(ByVal page As PageBase, ByVal row As GridViewRow, ByVal msg As String)
             For Each cell As TableCell In row.Cells
-                If cell.Controls.Count > 0 Then
-                    Dim button As Control = cell.Controls(0)
+                For Each button As Control In cell.Controls
                     If IsDeleteButton(button) Then
                         AddControlOnClickAlert(page, button, msg)
                     End If
-                End If
+                Next
             Next
         End Sub
 
         Public Shared Sub AddCantEditAlert(ByVal page As PageBase, ByVal row As GridViewRow, ByVal msg As String)
             For Each cell As TableCell In row.Cells
-                If cell.Controls.Count > 0 Then
-                    Dim button As Control = cell.Controls(0)
+                For Each button As Control In cell.Controls
                     If IsEditButton(button) Then
                         AddControlOnClickAlert(page, button, msg)
                     End If
-                End If
+                Next
             Next
         End Sub
 
         Public Shared Sub AddOnClictAlert(ByVal page As PageBase, ByVal row As GridViewRow, ByVal msg As String)
             For Each cell As TableCell In row.Cells
-                If cell.Controls.Count > 0 Then
-                    Dim button As Control = cell.Controls(0)
+                For Each button As Control In cell.Controls
                     If IsButton(button) Then
                         AddControlOnClickAlert(page, button, msg)
                     End If
-                End If
+                Next
             Next
         End Sub
 
         Private Shared Sub AddControlOnClickAlert(ByVal page As PageBase, ByVal control As Control, ByVal msg As String)
-            If TypeOf control Is ImageButton Then
-                Dim confirmScript As String
-                ' The script always returns false, so the button never posts back; it only shows
-                ' the translated message.
-                confirmScript = String.Format("alert({0}); return false;", JsHelper.ToJs(page.Translator.Translate(msg)))
-                DirectCast(control, ImageButton).OnClientClick = confirmScript
-            End If
+            Dim confirmScript As String
+            ' The script always returns false, so the button never posts back; it only shows
+            ' the translated message.
+            confirmScript = String.Format("alert({0}); return false;", JsHelper.ToJs(page.Translator.Translate(msg)))
+            SetOnClientClick(control, confirmScript)
         End Sub
 
 

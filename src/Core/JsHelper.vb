@@ -89,6 +89,8 @@ Namespace Core
                         sb.Append("\'")
                     Case 92 ' backslash
                         sb.Append("\\")
+                    Case 60 ' <, escaped so that "</script>" in the text cannot end the script block
+                        sb.Append("\x3c")
                     Case Is < 32 ' unprintable character
                         sb.AppendFormat("\x{0:x2}", AscW(arg(i)))
                     Case Else
@@ -104,10 +106,11 @@ Namespace Core
                 Return "null"
             ElseIf TypeOf arg Is Boolean Then
                 Return Convert.ToString(arg, Globalization.CultureInfo.InvariantCulture).ToLower()
+            ElseIf TypeOf arg Is String OrElse TypeOf arg Is Char Then
+                ' Tested before IsNumeric, so text such as "1,234" stays a string.
+                Return StringToJs(arg.ToString())
             ElseIf IsNumeric(arg) Then
                 Return Convert.ToString(arg, Globalization.CultureInfo.InvariantCulture)
-            ElseIf TypeOf arg Is String OrElse TypeOf arg Is Char Then
-                Return StringToJs(arg.ToString())
             Else
                 ' Unsupported types, such as dates, report a diagnostic failure and become null.
                 Diag.Fail("cannot convert <{0}> of type {1} to JavaScript value", arg.ToString(), arg.GetType())

@@ -49,6 +49,7 @@ Namespace Core
                 ' The source control must be an ActionPanel; any other type makes this cast throw.
                 SourceControlItemControl = CType(SourceControl, ActionPanel).GetActionButton(SourceControlItem)
 
+                ' Without the button there is nothing to answer: no script and no handler.
                 If Not SourceControlItemControl Is Nothing Then
                     Dim CallbackFunctionCall As String
                     ' The client always sends "<event>:nothing". DoRaiseCallback reads the value
@@ -61,17 +62,16 @@ Namespace Core
                         CType(SourceControlItemControl, WebControl).Attributes("onclick") = "javascript:" & CallbackFunctionCall
                     End If
 
+                    Dim TargetControl As Control
+                    TargetControl = CType(TargetControls.Item(0), Control)
+                    ' The reply must be "value;caption", for example "true;UnMemorize". A first part
+                    ' of "true" checks the first target control and anything else unchecks it. The
+                    ' second part becomes the button text.
+                    Dim Script As String = "<script type=""text/javascript"">  function memorize_callback_handler(result, context) { var checkbox_el=document.getElementById('" & TargetControl.ClientID & "'); if(checkbox_el!=null)  if(result.split("";"")[0]=='true') document.getElementById('" & TargetControl.ClientID & "').checked = true; else document.getElementById('" & TargetControl.ClientID & "').checked = false; var button_el = document.getElementById('" & SourceControlItemControl.ClientID & "');  if(button_el!=null)  button_el.value=result.split("";"")[1];} </script>"
+                    ' The key is fixed, so only the first memorize link on a page registers its
+                    ' handler.
+                    aPage.ClientScript.RegisterClientScriptBlock(GetType(System.String), "memorize_callback_handler", Script)
                 End If
-
-                Dim TargetControl As Control
-                TargetControl = CType(TargetControls.Item(0), Control)
-                ' The reply must be "value;caption", for example "true;UnMemorize". A first part
-                ' of "true" checks the first target control and anything else unchecks it. The
-                ' second part becomes the button text.
-                Dim Script As String = "<script type=""text/javascript"">  function memorize_callback_handler(result, context) { var checkbox_el=document.getElementById('" & TargetControl.ClientID & "'); if(checkbox_el!=null)  if(result.split("";"")[0]=='true') document.getElementById('" & TargetControl.ClientID & "').checked = true; else document.getElementById('" & TargetControl.ClientID & "').checked = false; var button_el = document.getElementById('" & SourceControlItemControl.ClientID & "');  if(button_el!=null)  button_el.value=result.split("";"")[1];} </script>"
-                ' The key is fixed, so only the first memorize link on a page registers its
-                ' handler.
-                aPage.ClientScript.RegisterClientScriptBlock(GetType(System.String), "memorize_callback_handler", Script)
             End If
 
         End Sub

@@ -78,8 +78,8 @@ Public Class MenuMapper
 
     Public Function GetRealUrl(ByVal url As String) As String Implements IMenuMapper.GetRealUrl
         If url.StartsWith("~/") Then
-            ' With ApplicationPath "/app", "~/x.aspx" becomes "/app/x.aspx".
-            Return HttpContext.Current.Request.ApplicationPath & url.Substring(1)
+            ' With ApplicationPath "/app", "~/x.aspx" becomes "/app/x.aspx"; with "/", "/x.aspx".
+            Return VirtualPathUtility.AppendTrailingSlash(HttpContext.Current.Request.ApplicationPath) & url.Substring(2)
         End If
         Return url
     End Function

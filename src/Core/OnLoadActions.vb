@@ -23,7 +23,8 @@ Public Class OnLoadActions
     End Sub
 
     Public Shared Sub Redirect(ByVal page As Page, ByVal url As String)
-        AddScriptBlock(page, "window.open('" & url & "')")
+        ' The URL is written as a JavaScript literal, so a quote or "</script>" in it stays text.
+        AddScriptBlock(page, "window.open(" & JsHelper.ToJs(url) & ")")
     End Sub
 End Class
 End Namespace

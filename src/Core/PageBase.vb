@@ -70,8 +70,8 @@ Namespace Core
             If Not SessionData.ActiveInstance.LoggedIn Then
                 ' Response.End aborts the request, so no later page stage runs for an expired
                 ' session. The link is built from the application path so it works from any
-                ' folder.
-                Response.Write(String.Format("<html><title>Session Expired</title><body>Session expired. Click <a href=""{0}"">here</a> to log in again.", Request.ApplicationPath & LoginUrl))
+                ' folder, and from an application at the site root ("/").
+                Response.Write(String.Format("<html><title>Session Expired</title><body>Session expired. Click <a href=""{0}"">here</a> to log in again.", VirtualPathUtility.AppendTrailingSlash(Request.ApplicationPath) & LoginUrl.Substring(1)))
                 Response.End()
             End If
         End Sub

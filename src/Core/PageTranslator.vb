@@ -38,19 +38,27 @@ Namespace Core
                 ' this instance.
                 If m_Language <> Value Then
                     m_Language = Value
-                    s_Translations.Clear()
+                    SyncLock s_Translations
+                        s_Translations.Clear()
+                    End SyncLock
                 End If
             End Set
         End Property
 
+        ''' <summary>
+        ''' The cache is shared by all requests: the dictionary is used under its lock, and a table
+        ''' is written under its own (a Hashtable takes readers beside one writer).
+        ''' </summary>
         Private Shared Function GetTranslationTable(ByVal lang As SupportedLanguage) As Hashtable
-            If s_Translations.ContainsKey(lang) Then
-                Return s_Translations(lang)
-            Else
-                Dim table As New Hashtable
-                s_Translations(lang) = table
-                Return table
-            End If
+            SyncLock s_Translations
+                If s_Translations.ContainsKey(lang) Then
+                    Return s_Translations(lang)
+                Else
+                    Dim table As New Hashtable
+                    s_Translations(lang) = table
+                    Return table
+                End If
+            End SyncLock
         End Function
 
         Public Function Translate(ByVal ObjID As String, ByVal DefText As String, ByVal DesignMode As Boolean) As String
@@ -74,7 +82,9 @@ Namespace Core
                 Else
                     text = Translator.Translate(ObjID, DefText)
                 End If
-                table(ObjID) = text
+                SyncLock table
+                    table(ObjID) = text
+                End SyncLock
                 Return text
             End If
         End Function
