@@ -76,7 +76,6 @@ Namespace Controls
         Protected Overloads Overrides Sub DrawBar()
 
             Dim LGBrush As LinearGradientBrush
-            Dim Pen As Pen
             'draw 3D Bar
             PerformCalculations()
             mBar = New Bitmap(mWidth, mHeight)
@@ -86,8 +85,6 @@ Namespace Controls
             '----------Gradient Change here
             Dim GradientRect As New Rectangle(0, 0, mWidth, 1)
             LGBrush = New LinearGradientBrush(GradientRect, mBarColor, Color.Black, LinearGradientMode.Horizontal)
-            ' Pens.Black is a shared stock pen and must not be disposed.
-            Pen = Pens.Black
 
             'bottom Ellipse
             g.FillEllipse(LGBrush, 0, mHeight - ellipseHeight - 1, mWidth - 1, ellipseHeight)

@@ -185,7 +185,7 @@ Namespace Controls
             Legend = mLegend.Draw(1, mHeight, Font, colorArray, descriptionArray)
             startLegend = mWidth
 
-            Dim NewImage As Image = Chart
+            Dim OldImage As Image = Chart
             Chart = New Bitmap(mWidth + Legend.Width + 5, mHeight)
 
             g.Dispose()
@@ -194,14 +194,14 @@ Namespace Controls
             ' image.
             g.Clear(Color.White)
 
-            g.DrawImage(NewImage, 0, 0)
+            g.DrawImage(OldImage, 0, 0)
             g.DrawImage(Legend, mWidth + 5, 0)
 
             ' g is disposed here and not recreated, so no drawing call may follow BuildLegend.
             g.Dispose()
             ' The previous chart is disposed, so an image obtained from GetChart before this call
             ' can no longer be used.
-            NewImage.Dispose()
+            OldImage.Dispose()
             Legend.Dispose()
             Legend = Nothing
         End Sub
@@ -410,18 +410,18 @@ Namespace Controls
             Legend = mLegend.Draw(1, mHeight, Font, colorArray, descriptionArray)
             startLegend = mWidth
 
-            Dim NewImage As Image = Chart
+            Dim OldImage As Image = Chart
             Chart = New Bitmap(mWidth + Legend.Width + 5, mHeight)
 
             g.Dispose()
             g = Graphics.FromImage(Chart)
             g.Clear(Color.White)
 
-            g.DrawImage(NewImage, 0, 0)
+            g.DrawImage(OldImage, 0, 0)
             g.DrawImage(Legend, mWidth + 5, 0)
 
             g.Dispose()
-            NewImage.Dispose()
+            OldImage.Dispose()
             Legend.Dispose()
             Legend = Nothing
         End Sub

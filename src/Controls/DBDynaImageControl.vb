@@ -254,7 +254,6 @@ Namespace Controls
 		''' becomes 2.
 		''' </summary>
 		Protected Overrides Function GetChartImage() As System.Drawing.Image
-			Dim LeftMargin As Integer = 10
 			Dim i As Integer
 
 			Dim labels(m_ds.Count - 1) As String
@@ -272,9 +271,9 @@ Namespace Controls
 			Next
 
 			InitializeBuilder()
-			a.Build(m_font, values, labels, m_colorArray)
-			Dim result As Image = a.GetChart()
-			a.Dispose()
+			m_builder.Build(m_font, values, labels, m_colorArray)
+			Dim result As Image = m_builder.GetChart()
+			m_builder.Dispose()
 			Return result
 
 		End Function
@@ -282,16 +281,16 @@ Namespace Controls
 		Private Sub InitializeBuilder()
 
 			If m_ChartType = ChartType.BarChart Then
-				a = New BarChart3DBuilder(m_width, m_height)
+				m_builder = New BarChart3DBuilder(m_width, m_height)
 			ElseIf m_ChartType = ChartType.BarChartGradient Then
-				a = New BarChart3DGradientBuilder(m_width, m_height)
+				m_builder = New BarChart3DGradientBuilder(m_width, m_height)
 			ElseIf m_ChartType = ChartType.CylinderChart Then
-				a = New CylinderChartBuilder(m_width, m_height)
+				m_builder = New CylinderChartBuilder(m_width, m_height)
 			ElseIf m_ChartType = ChartType.CylinderChartGradient Then
-				a = New CylinderChartGradientBuilder(m_width, m_height)
+				m_builder = New CylinderChartGradientBuilder(m_width, m_height)
 			Else
 				' Any unrecognised chart type draws as a plain bar chart.
-				a = New BarChart3DBuilder(m_width, m_height)
+				m_builder = New BarChart3DBuilder(m_width, m_height)
 			End If
 
 		End Sub

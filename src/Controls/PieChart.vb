@@ -47,7 +47,6 @@ Namespace Controls
             Dim ix As Integer
             Dim ValuesArray As Integer()
             Dim NameArray As String()
-            Dim Gap As Integer = 10
 
 
             ' fill in data values and names
@@ -168,9 +167,9 @@ Namespace Controls
                     ' The side wall is drawn darkened, bottom layer first, so each higher layer
                     ' covers the one below. Colors repeat when there are fewer colors than values.
                     For i = 0 To mValueArray.Length - 1
-                        Dim rect3 As Rectangle = New Rectangle(0, CType(0.0 + z, Integer), mWidth, pieHeight)
+                        Dim sideRect As Rectangle = New Rectangle(0, z, mWidth, pieHeight)
                         bgroundBrush.Color = Utility.GetDarkColor(mColors(i Mod mColors.Length), 80)
-                        grp.FillPie(bgroundBrush, rect3, mStartAngle(i), mSweepAngle(i))
+                        grp.FillPie(bgroundBrush, sideRect, mStartAngle(i), mSweepAngle(i))
                     Next
                 Next
             End If
@@ -182,7 +181,7 @@ Namespace Controls
                 ' z is an Integer, so pieHeight * 0.01 is rounded. For example, 180 gives 1.8, so
                 ' top faces are drawn at offsets 2, 1 and 0, and the last face sits at offset 0.
                 For i = 0 To mValueArray.Length - 1
-                    Dim rect As Rectangle = New Rectangle(0, CType(0.0 + z, Integer), mWidth, pieHeight)
+                    Dim rect As Rectangle = New Rectangle(0, z, mWidth, pieHeight)
                     Dim br As Drawing2D.LinearGradientBrush = New Drawing2D.LinearGradientBrush(rect, Utility.GetLightColor(mColors(i Mod mColors.Length), 80), Utility.GetDarkColor(mColors(i Mod mColors.Length), 80), Drawing2D.LinearGradientMode.ForwardDiagonal)
                     grp.FillPie(br, rect, mStartAngle(i), mSweepAngle(i))
                     ' A new gradient brush is made for every slice and layer, so each one is
@@ -250,8 +249,8 @@ Namespace Controls
             ' Scales the circle point by width and height to find the matching angle on the
             ' ellipse. For example, width 400, height 200 and angle 45 give about 26.6. The result
             ' is always in 0 to 360.
-            Dim aX As Double = CType(mWidth * Math.Cos(angle * Math.PI / 180), Double)
-            Dim aY As Double = CType(mHeight * Math.Sin(angle * Math.PI / 180), Double)
+            Dim aX As Double = mWidth * Math.Cos(angle * Math.PI / 180)
+            Dim aY As Double = mHeight * Math.Sin(angle * Math.PI / 180)
             Dim ang As Double = Math.Atan2(aY, aX) * 180 / Math.PI
             If (ang < 0) Then
                 Return CType((ang + 360), Single)
@@ -274,18 +273,18 @@ Namespace Controls
 
             ' For example, with d = 80, R 100 becomes 20 and R 50 becomes 0.
             If c.R > d Then
-                r = CType(c.R - d, Byte)
+                r = c.R - d
             End If
 
             If c.G > d Then
-                g = CType(c.G - d, Byte)
+                g = c.G - d
             End If
 
             If c.B > d Then
-                b = CType(c.B - d, Byte)
+                b = c.B - d
             End If
 
-            Return System.Drawing.Color.FromArgb(CType(r, Integer), CType(g, Integer), CType(b, Integer))
+            Return System.Drawing.Color.FromArgb(r, g, b)
         End Function
 
         'Lighten the color
@@ -308,7 +307,7 @@ Namespace Controls
                 b = CType(CInt(c.B) + d, Byte)
             End If
 
-            Return System.Drawing.Color.FromArgb(CType(r, Integer), CType(g, Integer), CType(b, Integer))
+            Return System.Drawing.Color.FromArgb(r, g, b)
         End Function
     End Class
 End Namespace
