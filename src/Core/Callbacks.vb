@@ -312,9 +312,9 @@ Namespace Core
 
 		' Note: if source control has no ":" in it, then we need to assume correct context.
 		Public Overridable Function DoRaiseCallback(ByVal container As Web.UI.Control, ByVal ds As DBDataSource, _
-				ByVal callbackm_Control As String, _
+				ByVal callback_control As String, _
 				ByVal callback_value As String, _
-				ByRef m_Data As System.Collections.IEnumerable, _
+				ByRef selectedData As System.Collections.IEnumerable, _
 				ByVal DataSourceViewSelectCallbackDelegate As DataSourceViewSelectCallback) As String
 
 			' Returns an empty string here, whereas a non-matching link returns Nothing.
@@ -331,7 +331,7 @@ Namespace Core
 				closing_segment = Me.Source.Substring(pos + 1)
 			End If
 
-			If closing_segment = callbackm_Control Then
+			If closing_segment = callback_control Then
 				' found link, set value in datasource
 				Dim row As DataRowView = ds.RowView
 				Dim dv As DataView = ds.DataView
@@ -407,11 +407,11 @@ Namespace Core
 					' get data
 					bound_view.Select(New DataSourceSelectArguments(), DataSourceViewSelectCallbackDelegate)
 
-					' m_Data is read after Select. The ValueMember column of each row is joined by
+					' selectedData is read after Select. The ValueMember column of each row is joined by
 					' ';', for example "A;B". With no rows the result is "".
 					Dim result As String = ""
 					Dim first As Boolean = True
-					For Each dvrow As DataRowView In m_Data
+					For Each dvrow As DataRowView In selectedData
 						Dim item As String = dvrow.Item(GetValueMember).ToString
 						If Not first Then
 							result += ";"

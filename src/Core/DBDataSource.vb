@@ -329,7 +329,7 @@ Namespace Core
                 Dim actionName = name.Substring(7)
                 ' Pending page edits are saved before a database action so the action sees them.
                 SaveIfDBAction(actionName)
-                PerformAction(name.Substring(7), keys)
+                PerformAction(actionName, keys)
             ElseIf name.StartsWith("batch:") Then
                 Diag.Assert(arg IsNot Nothing, "arg not specified")
                 Dim ctl = ControlHelper.GetControl(Me.Page, arg.ToString())

@@ -100,9 +100,9 @@ Public Class MasterPageBase
             ' The page is reloaded so all of it renders in the new language. The data source URL
             ' is used when there is one, otherwise the same page. Response.Redirect ends the
             ' current response.
-            Dim SiteMapNode As DBDataSource = mlbase.GetDataSource(Nothing, Nothing)
-            If SiteMapNode IsNot Nothing Then
-                Page.Response.Redirect(SiteMapNode.State.Url)
+            Dim ds As DBDataSource = mlbase.GetDataSource(Nothing, Nothing)
+            If ds IsNot Nothing Then
+                Page.Response.Redirect(ds.State.Url)
             Else
                 Response.Redirect(Page.AppRelativeVirtualPath)
             End If
@@ -118,9 +118,9 @@ Public Class MasterPageBase
             End If
             ' Format is CompanyID/DivisionID/DepartmentID/EmployeeID.
             Return String.Format("{0}/{1}/{2}/{3}", _
-                CType(SessionData.ActiveInstance.SessionFilters("CompanyID"), Object), _
-                CType(SessionData.ActiveInstance.SessionFilters("DivisionID"), Object), _
-                CType(SessionData.ActiveInstance.SessionFilters("DepartmentID"), Object), _
+                SessionData.ActiveInstance.SessionFilters("CompanyID"), _
+                SessionData.ActiveInstance.SessionFilters("DivisionID"), _
+                SessionData.ActiveInstance.SessionFilters("DepartmentID"), _
                 SessionData.ActiveInstance.EmployeeID)
         End Get
     End Property

@@ -79,7 +79,7 @@ Namespace Core
         ''' <summary>
         ''' Returns Nothing when the callback is for a different item, so other links can answer it.
         ''' </summary>
-        Public Overrides Function DoRaiseCallback(ByVal container As Control, ByVal ds As DBDataSource, ByVal callback_control As String, ByVal callback_value As String, ByRef m_Data As IEnumerable, ByVal DataSourceViewSelectCallbackDelegate As DataSourceViewSelectCallback) As String
+        Public Overrides Function DoRaiseCallback(ByVal container As Control, ByVal ds As DBDataSource, ByVal callback_control As String, ByVal callback_value As String, ByRef selectedData As IEnumerable, ByVal DataSourceViewSelectCallbackDelegate As DataSourceViewSelectCallback) As String
 
             Dim TargetControlString As String
             TargetControlString = Me.Source
@@ -148,7 +148,7 @@ Namespace Core
                     Dim DSBase As IDataSource = ds
                     Dim dsView As DataSourceView
                     dsView = DSBase.GetView(Me.DataViewTarget)
-                    ' The loop below reads m_Data after this select, not a return value.
+                    ' The loop below reads selectedData after this select, not a return value.
                     dsView.Select(New DataSourceSelectArguments, DataSourceViewSelectCallbackDelegate)
 
                     Dim callback_result As String
@@ -158,7 +158,7 @@ Namespace Core
 
                     ' Values of DataFieldTarget are joined with ";", so rows 1, 0, 1 give "1;0;1"
                     ' and no rows give "".
-                    For Each drv As DataRowView In CType(m_Data, System.Collections.IEnumerable)
+                    For Each drv As DataRowView In selectedData
                         Dim rowresult As String
                         rowresult = drv(Me.DataFieldTarget).ToString
                         If Not first Then callback_result = callback_result & ";"

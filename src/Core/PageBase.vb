@@ -149,8 +149,7 @@ Namespace Core
             Try
                 ASPIdleManager.SignalIdleState()
             Catch se As StoredProcedureException
-                Dim se2 As StoredProcedureException = se
-                OnLoadActions.Alert(Me, New EnterpriseClient.Core.ClientError(se2).Message)
+                OnLoadActions.Alert(Me, New EnterpriseClient.Core.ClientError(se).Message)
             End Try
 
             If m_OrderRebind Then
