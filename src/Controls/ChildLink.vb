@@ -330,8 +330,8 @@ Namespace Controls
         "TargetTable not specified")
       Diag.Assert(TypeOf Page Is PageBase, "page should inherit PageBase")
 
-      Dim page_ As PageBase = CType(Me.Page, PageBase)
-      Dim dataSource As DBDataSource = page_.GetDataSource(Me.m_DataSourceID, Nothing)
+      Dim basePage As PageBase = CType(Me.Page, PageBase)
+      Dim dataSource As DBDataSource = basePage.GetDataSource(Me.m_DataSourceID, Nothing)
       Diag.Assert(Not dataSource Is Nothing, "unable to locate DBDataSource")
 
       Dim targetObjectName As String
@@ -342,7 +342,7 @@ Namespace Controls
 
         Dim grid As GridView = CType( _
           ControlHelper.GetControl( _
-          page_, _
+          basePage, _
           Me.m_GridID _
           ), _
         GridView)
@@ -356,7 +356,7 @@ Namespace Controls
 
         ' A page save error is shown to the user as an alert and cancels the navigation.
         Try
-          page_.Save()
+          basePage.Save()
         Catch ex As Exception
           OnLoadActions.Alert(Me.Page, New ClientError(ex).Message)
           Return
@@ -427,7 +427,7 @@ Namespace Controls
         ' "_blank" redirects with only the key in the query string. Any other target uses
         ' JumpToKey, which carries the whole key including EditMode and LookupRelationName.
         If Me.Target = "_blank" Then
-          OnLoadActions.Redirect(page_, _
+          OnLoadActions.Redirect(basePage, _
                 Me.m_TargetUrl & "?" & targetDataKey.FilterSet.ToCommandKey() _
             )
         Else

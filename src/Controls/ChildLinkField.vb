@@ -245,13 +245,13 @@ Namespace Controls
           ctrl.TargetTable = formName
           ctrl.TargetObjectName = formName
 
-          Dim newTransactionNumber As String = CType(dataItem("TransactionNumber"), String)
+          Dim transactionNumber As String = CType(dataItem("TransactionNumber"), String)
           ' OrderHeader opens a fixed page with the order number in the query string. Other forms
           ' resolve their URL from the form name.
           If (ctrl.TargetObjectName = "OrderHeader") Then
             'For audit trail work order doesn't show the goods in let's sell it link
             Dim url As String = "../../EnterpriseASPAR/CustomOrder/OrderHeaderDetails.aspx"
-            ctrl.TargetUrl = url & "?OrderNumber=" & newTransactionNumber
+            ctrl.TargetUrl = url & "?OrderNumber=" & transactionNumber
 
           Else
             ctrl.TargetUrl = TransactionScreenHelper.GetTransactionScreenUrl(formName)

@@ -17,12 +17,12 @@ Namespace Controls
 		End Function
 
 		Private Function GetValues(ByVal container As IContainer) As Object()
-			Dim toplist As New ArrayList
+			Dim idList As New ArrayList
 			Dim ctrllist As IEnumerator = container.Components.GetEnumerator()
 			Try
 				Do While ctrllist.MoveNext()
-					Dim componentto As IComponent = CType(ctrllist.Current, IComponent)
-					Dim ctrl As Control = TryCast(componentto, Control)
+					Dim component As IComponent = CType(ctrllist.Current, IComponent)
+					Dim ctrl As Control = TryCast(component, Control)
 					' Components that are not controls, or have no ID, cannot be referenced by ID, so
 					' they are skipped.
 					If ctrl Is Nothing OrElse ctrl.ID Is Nothing OrElse ctrl.ID.Length = 0 Then
@@ -30,7 +30,7 @@ Namespace Controls
 					End If
 
 					If CheckControlType(ctrl) Then
-						toplist.Add(String.Copy(ctrl.ID))
+						idList.Add(String.Copy(ctrl.ID))
 					End If
 				Loop
 			Finally
@@ -42,8 +42,8 @@ Namespace Controls
 				End If
 			End Try
 
-			toplist.Sort()
-			Return toplist.ToArray()
+			idList.Sort()
+			Return idList.ToArray()
 		End Function
 
 		Public Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) As TypeConverter.StandardValuesCollection

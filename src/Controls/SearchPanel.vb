@@ -82,7 +82,6 @@ Namespace Controls
 
                 If (idx1 + 1 >= eventArgument.Length) Then Return
                 Dim val As String = eventArgument.Substring(idx1 + 1)
-                Dim gr As GridView = FindGridView()
                 Dim fld As QField = New QField(m_CurrentField)
                 Select Case m_CurrentCondition
                     Case "QEquals"
@@ -98,7 +97,6 @@ Namespace Controls
                 ' A value that the column's type cannot take is told to the user; the search stays.
                 OnLoadActions.Alert(Page, New EnterpriseClient.Core.ClientError(ex).Message)
             Finally
-                Dim ds As DBDataSource = FindDataSource()
                 If (clause IsNot Nothing) Then
                     m_clauses.Add(clause)
                 End If
@@ -265,7 +263,7 @@ Namespace Controls
         Protected Overrides Sub LoadViewState(ByVal savedState As Object)
             If savedState IsNot Nothing Then
                 Dim TempArr As Object() = DirectCast(savedState, Object())
-                Dim output As String
+                Dim clausesString As String
 
                 If (TempArr(0) IsNot Nothing) Then
                     MyBase.LoadViewState(TempArr(0))
@@ -277,8 +275,8 @@ Namespace Controls
                     m_CurrentCondition = CStr(TempArr(2))
                 End If
                 If TempArr(3) IsNot Nothing Then
-                    output = CStr(TempArr(3))
-                    DeserializeClauses(output)
+                    clausesString = CStr(TempArr(3))
+                    DeserializeClauses(clausesString)
                 End If
                 If TempArr(4) IsNot Nothing Then
                     m_Visible = CBool(TempArr(4))

@@ -89,7 +89,6 @@ Namespace Controls
             As Boolean
 
             Dim ds As DBDataSource = CType(Me.Page, PageBase).GetDataSource(Nothing, Nothing)
-            Dim dc As IDataSource = ds
             Dim hasChanged As Boolean
             m_currentWarehouse = ds.RowView(m_WarehouseFieldName).ToString()
             m_currentWarehouseBin = ds.RowView(m_WarehouseBinFieldName).ToString()
@@ -128,9 +127,10 @@ Namespace Controls
             End If
             If Me.Value <> Values(Me.UniqueID & "-value") Then
                 Me.Value = Values(Me.UniqueID & "-value")
-                ' The value must be "warehouse<TAB>bin", e.g. "WH1" & Chr(9) & "B07" splits into
-                ' "WH1" and "B07". Without a tab the array has one element and index 1 throws.
-                Dim WHWarehouseBinID() As String = Me.Value.Split(Chr(9))
+                ' The value must be "warehouse<TAB>bin", e.g. "WH1" & ControlChars.Tab & "B07"
+                ' splits into "WH1" and "B07". Without a tab the array has one element and index 1
+                ' throws.
+                Dim WHWarehouseBinID() As String = Me.Value.Split(ControlChars.Tab)
                 Dim Warehouse As String = WHWarehouseBinID(0)
                 Dim WarehouseBinID As String = WHWarehouseBinID(1)
 
@@ -218,12 +218,12 @@ Namespace Controls
             Dim binOptions As String
             Dim onchange As String
             Dim btnHeightStr As String
-            Dim searchStr As String
-            Dim Style As String
+            Dim classStr As String
+            Dim styleStr As String
             Dim disabledTxt As String
             Dim readonlyTxt As String
-            Dim onchangeval As String
-            Dim onchangewh As String
+            Dim onchangeWarehouse As String
+            Dim onchangeBin As String
 
             Dim ds As DBDataSource = CType(Me.Page, PageBase).GetDataSource(Nothing, Nothing)
             Dim dc As IDataSource = ds
@@ -270,17 +270,17 @@ Namespace Controls
             Next
             ' Defaults to 200px. Width 150px gives "; width: 150px", and Height is appended after
             ' it.
-            Style = "; width: 200px"
-            If Not Width.IsEmpty Then Style = "; width: " & Width.ToString
-            If Not Height.IsEmpty Then Style = Style & "; height: " & Height.ToString()
+            styleStr = "; width: 200px"
+            If Not Width.IsEmpty Then styleStr = "; width: " & Width.ToString
+            If Not Height.IsEmpty Then styleStr = styleStr & "; height: " & Height.ToString()
             If Not Height.IsEmpty Then
                 btnHeightStr = "; height: " & Height.ToString()
             Else
                 btnHeightStr = ""
             End If
-            searchStr = ""
+            classStr = ""
             If ButtonCssClass <> "" Then
-                searchStr = " class = '" & ButtonCssClass & "'"
+                classStr = " class = '" & ButtonCssClass & "'"
             End If
             disabledTxt = ""
             If Not Enabled Then
@@ -296,41 +296,41 @@ Namespace Controls
                 btnStr = _
                    String.Format("<center><a id=""imagelink""  {2} href=""javascript:{0}"">" & _
                                      "<img src=""{1}"" style=""border: none""/></a></center>", _
-                                     PopupStr(), m_ButtonImageURL, searchStr)
+                                     PopupStr(), m_ButtonImageURL, classStr)
             Else
                 btnStr = String.Format("<input type=""button"" {2} " & _
                                      "style=""vertical-align: middle; width: 100%{3}"" " & _
                                      "value=""{0}"" onclick=""{1}""{4}/>", _
-                                     m_ButtonText, PopupStr(), searchStr, btnHeightStr, disabledTxt)
+                                     m_ButtonText, PopupStr(), classStr, btnHeightStr, disabledTxt)
             End If
 
-            ' searchStr now carries CssClass for the field elements; the button markup above
+            ' classStr now carries CssClass for the field elements; the button markup above
             ' already used ButtonCssClass.
-            searchStr = ""
+            classStr = ""
             If CssClass <> "" Then
-                searchStr = " class = '" & CssClass & "'"
+                classStr = " class = '" & CssClass & "'"
             End If
 
             onchange = ""
-            onchangeval = ""
-            onchangewh = ""
+            onchangeWarehouse = ""
+            onchangeBin = ""
             ' Each element posts back with its own argument: "lookup" for the text field,
             ' "Warehouse" and "WarehouseBin" for the selects.
             If AutoPostBack Then
                 onchange = "onchange=""" & Page.ClientScript.GetPostBackEventReference(Me, "lookup") & """"
-                onchangeval = "onchange=""" & Page.ClientScript.GetPostBackEventReference(Me, "Warehouse") & """"
-                onchangewh = "onchange=""" & Page.ClientScript.GetPostBackEventReference(Me, "WarehouseBin") & """"
+                onchangeWarehouse = "onchange=""" & Page.ClientScript.GetPostBackEventReference(Me, "Warehouse") & """"
+                onchangeBin = "onchange=""" & Page.ClientScript.GetPostBackEventReference(Me, "WarehouseBin") & """"
             End If
 
             output.Write(String.Format(str, _
-                    Style, FieldID(), Me.UniqueID, EscapeString(Text), _
+                    styleStr, FieldID(), Me.UniqueID, EscapeString(Text), _
                     m_ButtonWidth, btnStr, FieldID() & "-value", _
                     Me.UniqueID & "-value", EscapeString(Value), _
-                    searchStr, btnHeightStr, onchange, disabledTxt, _
+                    classStr, btnHeightStr, onchange, disabledTxt, _
                     readonlyTxt, FieldID() & "-Warehouse", _
                     Me.UniqueID & "-Warehouse", FieldID() & "-WarehouseBin", _
-                    Me.UniqueID & "-WarehouseBin", options, binOptions, onchangeval, _
-                    onchangewh))
+                    Me.UniqueID & "-WarehouseBin", options, binOptions, onchangeWarehouse, _
+                    onchangeBin))
 
         End Sub
 
