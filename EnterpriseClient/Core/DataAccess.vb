@@ -5,8 +5,6 @@ Namespace Core
     ''' <summary>Plain data access used by the edit states: fill, write in a transaction, functions, locks.
     ''' Every value is passed as a parameter named @p&lt;index&gt; of the given list.</summary>
     Partial Public Class DataAccessor
-        Private Const UniqueViolation As String = "23505"
-
         Private Shared Function NewCommand(ByVal conn As NpgsqlConnection, ByVal sql As String, ByVal parameters As IList(Of Object), Optional ByVal tx As NpgsqlTransaction = Nothing) As NpgsqlCommand
             Dim cmd As New NpgsqlCommand(sql, conn, tx)
             If parameters IsNot Nothing Then
@@ -43,7 +41,7 @@ Namespace Core
                         tx.Commit()
                     End Using
                 End Using
-            Catch ex As PostgresException When ex.SqlState = UniqueViolation
+            Catch ex As PostgresException When ex.SqlState = PostgresErrorCodes.UniqueViolation
                 Throw New DuplicateKeyException(ex.MessageText)
             End Try
         End Sub
@@ -91,7 +89,7 @@ Namespace Core
                 Dim result As DataTable = Query(String.Format("SELECT * FROM {0}({1})", QuoteName(name), String.Join(", ", names)), values)
                 If result.Rows.Count = 0 Then Return Nothing
                 Return result.Rows(0)
-            Catch ex As PostgresException When ex.SqlState = UniqueViolation
+            Catch ex As PostgresException When ex.SqlState = PostgresErrorCodes.UniqueViolation
                 Throw New DuplicateKeyException(ex.MessageText)
             Catch ex As PostgresException
                 Throw New StoredProcedureException(ex.MessageText)
