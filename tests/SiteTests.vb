@@ -120,7 +120,7 @@ End Class
 Public Class SiteTests
     Private Const List As String = "EnterpriseASPAR/OrderProcessing/OrderHeaderList.aspx"
     Private Const Detail As String = "EnterpriseASPAR/OrderProcessing/OrderHeaderDetail.aspx"
-    Private Const P As String = "ctl00$Main$"
+    Private Const MainPrefix As String = "ctl00$Main$"
 
     Private Shared Function Rows(ByVal html As String, ByVal pattern As String) As Integer
         Return Regex.Matches(html, "<td>" & pattern & "</td>").Count
@@ -138,7 +138,7 @@ Public Class SiteTests
     Public Sub SignInAndLogOff()
         Dim b = Browser.SignedIn("admin")
         Assert.Contains("ACME/MAIN/SALES/admin", b.Open("Default.aspx"))
-        b.Post(P.Replace("Main$", "") & "btnLogOff.x", "1", P.Replace("Main$", "") & "btnLogOff.y", "1")
+        b.Post("ctl00$btnLogOff.x", "1", "ctl00$btnLogOff.y", "1")
         Assert.Contains("Login.aspx", b.Url.ToString())
         Assert.Contains("Session expired", b.Open(List))
         Assert.Contains("Not logged in", New Browser().Open("Default.aspx"))
@@ -159,8 +159,8 @@ Public Class SiteTests
     Public Sub ListPagesSortsAndTakesListKeys()
         Dim b = Browser.SignedIn("admin")
         Assert.Equal(10, Rows(b.Open(List), "C00\d"))
-        Assert.InRange(Rows(b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Page$2"), "C00\d"), 1, 9)
-        Assert.Contains("sortdown.gif", b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Sort$CustomerID"))
+        Assert.InRange(Rows(b.Post("__EVENTTARGET", MainPrefix & "gvOrders", "__EVENTARGUMENT", "Page$2"), "C00\d"), 1, 9)
+        Assert.Contains("sortdown.gif", b.Post("__EVENTTARGET", MainPrefix & "gvOrders", "__EVENTARGUMENT", "Sort$CustomerID"))
         Dim keyed = b.Open("EnterpriseASPAR/OrderProcessing/" & Regex.Match(b.Open(Detail & "?OrderNumber=10"), "CustomerOrders.aspx\?CustomerID=C003").Value)
         Assert.Equal(4, Rows(keyed, "C003"))
         Assert.Equal(0, Rows(keyed, "C00[12]"))
@@ -179,19 +179,19 @@ Public Class SiteTests
     Public Sub EditLocksSavesAndUnlocks()
         Dim admin = Browser.SignedIn("admin"), clerk = Browser.SignedIn("clerk")
         admin.Open(Detail & "?OrderNumber=3")
-        admin.Post(P & "ActionPanel1$__Edit", "Edit")
+        admin.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
         Assert.DoesNotContain("ActionPanel1$__Edit", admin.Html)
         Assert.Contains("value=""3"" name=""ctl00$Main$dvOrder$ctl01"" disabled", admin.Html)
         Assert.Equal("admin", Browser.OrderValue(3, "LockedBy"))
         clerk.Open(Detail & "?OrderNumber=3")
         Assert.Contains("Locked By admin", clerk.Html)
-        Assert.Contains("locked by other user", clerk.Post(P & "ActionPanel1$__Edit", "Edit"))
-        admin.Post(P & "ActionPanel1$__Save", "Save", P & "fvOrder$txtCustomerPhone", "555-3333")
+        Assert.Contains("locked by other user", clerk.Post(MainPrefix & "ActionPanel1$__Edit", "Edit"))
+        admin.Post(MainPrefix & "ActionPanel1$__Save", "Save", MainPrefix & "fvOrder$txtCustomerPhone", "555-3333")
         Assert.Equal("555-3333", Browser.OrderValue(3, "CustomerPhone"))
         Assert.IsType(Of DBNull)(Browser.OrderValue(3, "LockedBy"))
         admin.Open(Detail & "?OrderNumber=3")
-        admin.Post(P & "ActionPanel1$__Edit", "Edit")
-        admin.Post(P & "ActionPanel1$__Cancel", "Cancel", P & "fvOrder$txtCustomerPhone", "555-4444")
+        admin.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
+        admin.Post(MainPrefix & "ActionPanel1$__Cancel", "Cancel", MainPrefix & "fvOrder$txtCustomerPhone", "555-4444")
         Assert.Equal("555-3333", Browser.OrderValue(3, "CustomerPhone"))
     End Sub
 
@@ -199,10 +199,10 @@ Public Class SiteTests
     Public Sub EmptyRequiredFieldGivesMessage()
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?new=1")
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
-        Assert.Matches("addOnLoadAlert\([^)]*CustomerID", b.Post(P & "ActionPanel1$__Save", "Save", P & "fvOrder$txtCustomerID", ""))
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
-        b.Post(P & "ActionPanel1$__Save", "Save", P & "fvOrder$txtCustomerID", "C002")
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
+        Assert.Matches("addOnLoadAlert\([^)]*CustomerID", b.Post(MainPrefix & "ActionPanel1$__Save", "Save", MainPrefix & "fvOrder$txtCustomerID", ""))
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
+        b.Post(MainPrefix & "ActionPanel1$__Save", "Save", MainPrefix & "fvOrder$txtCustomerID", "C002")
         Assert.EndsWith("Default.aspx", b.Url.AbsolutePath)
     End Sub
 
@@ -211,8 +211,8 @@ Public Class SiteTests
         Dim b = Browser.SignedIn("admin")
         Dim name = Browser.OrderValue(6, "CustomerName")
         b.Open(Detail & "?OrderNumber=6")
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
-        b.Post(P & "ActionPanel1$__Save", "Save", P & "dvOrder$ctl03", "abc", P & "fvOrder$txtCustomerName", "Changed")
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
+        b.Post(MainPrefix & "ActionPanel1$__Save", "Save", MainPrefix & "dvOrder$ctl03", "abc", MainPrefix & "fvOrder$txtCustomerName", "Changed")
         Assert.Contains("OrderHeaderDetail.aspx", b.Url.ToString())
         Assert.Contains("addOnLoadAlert('\'abc\' is not a valid value for Total.')", b.Html)
         Assert.Contains("fvOrder$txtCustomerName", b.Html)
@@ -224,12 +224,12 @@ Public Class SiteTests
         Dim b = Browser.SignedIn("clerk")
         b.Open(Detail & "?OrderNumber=10")
         b.Callback("Memorize:nothing")
-        Assert.Contains("no access permissions to save", b.Post(P & "ActionPanel1$__Save", "Save"))
+        Assert.Contains("no access permissions to save", b.Post(MainPrefix & "ActionPanel1$__Save", "Save"))
         Assert.Equal(False, Browser.OrderValue(10, "Memorize"))
         b.Open(Detail & "?OrderNumber=9")
         b.PostLink("Lines")
         b.PostLink("Add line here")
-        Assert.Contains("no access permissions to save", b.Post(P & "ActionPanel1$__Save", "Save", P & "gvLines$ctl02$ctl04", "ITEMC"))
+        Assert.Contains("no access permissions to save", b.Post(MainPrefix & "ActionPanel1$__Save", "Save", MainPrefix & "gvLines$ctl02$ctl04", "ITEMC"))
     End Sub
 
     <Fact>
@@ -248,20 +248,20 @@ Public Class SiteTests
         b.PostLink("Post", 4)
         Assert.Equal(True, Browser.OrderValue(5, "Posted"))
         Assert.Matches("addOnLoadAlert\([^)]*already posted", b.PostLink("Post", 0))
-        b.Post(P & "gvOrders$ctl08$ctl00", "on", P & "btnPostSelected", "Post selected")
+        b.Post(MainPrefix & "gvOrders$ctl08$ctl00", "on", MainPrefix & "btnPostSelected", "Post selected")
         Assert.Equal(True, Browser.OrderValue(7, "Posted"))
-        Assert.Contains("window.open('OrderHeaderDetail.aspx?new=1')", b.Post(P & "btnNew", "New order"))
+        Assert.Contains("window.open('OrderHeaderDetail.aspx?new=1')", b.Post(MainPrefix & "btnNew", "New order"))
     End Sub
 
     <Fact>
     Public Sub PanelActionsPostTheOpenOrderAndTheList()
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=2")
-        Assert.DoesNotContain("addOnLoadAlert", b.Post(P & "ActionPanel1$PostOrder", "PostOrder"))
+        Assert.DoesNotContain("addOnLoadAlert", b.Post(MainPrefix & "ActionPanel1$PostOrder", "PostOrder"))
         Assert.Equal(True, Browser.OrderValue(2, "Posted"))
         Assert.Contains("<td>7.50</td>", b.Html)
         b.Open(List)
-        Assert.DoesNotContain("addOnLoadAlert", b.Post(P & "ActionPanel1$PostAll", "PostAll"))
+        Assert.DoesNotContain("addOnLoadAlert", b.Post(MainPrefix & "ActionPanel1$PostAll", "PostAll"))
         Assert.Equal(True, Browser.OrderValue(12, "Posted"))
     End Sub
 
@@ -286,8 +286,8 @@ Public Class SiteTests
         Assert.Matches("OrderHeaderDetail.aspx\?state=\d+", b.Url.ToString())
         Assert.Contains(">OrderHeader<", b.Html)
         ' Pending edits of the order survive a visit to the list.
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
-        b.Post("__EVENTTARGET", P & "FormTree1$ctl00", "__EVENTARGUMENT", "sel|0_0", P & "dvOrder$ctl03", "77")
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
+        b.Post("__EVENTTARGET", MainPrefix & "FormTree1$ctl00", "__EVENTARGUMENT", "sel|0_0", MainPrefix & "dvOrder$ctl03", "77")
         Assert.Contains("OrderHeaderList.aspx", b.Url.ToString())
         Assert.Contains("<td>77</td>", b.PostLink("OrderHeader"))
         b.PostLink("Root")
@@ -305,8 +305,8 @@ Public Class SiteTests
     Public Sub AutoPostBackSavesWithoutValidation()
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=4")
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
-        b.Post("__EVENTTARGET", P & "fvOrder$txtCustomerPhone", P & "fvOrder$txtCustomerPhone", "555-7777", P & "fvOrder$txtCustomerName", "")
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
+        b.Post("__EVENTTARGET", MainPrefix & "fvOrder$txtCustomerPhone", MainPrefix & "fvOrder$txtCustomerPhone", "555-7777", MainPrefix & "fvOrder$txtCustomerName", "")
         Assert.Contains("value=""555-7777""", b.Html)
         Assert.DoesNotContain("addOnLoadAlert", b.Html)
     End Sub
@@ -315,13 +315,13 @@ Public Class SiteTests
     Public Sub CallbacksFillTargets()
         Dim b = Browser.SignedIn("admin")
         b.Open(Detail & "?OrderNumber=11")
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
         Assert.Contains("fvOrder_txtCustomerPhone').value = result.split("";"")[2]", b.Html)
         Assert.Contains("Beta Ltd;555-0102;555-0102", b.Callback("txtCustomerID:C002"))
         b.Open(Detail & "?OrderNumber=2")
         b.PostLink("Lines")
         b.PostLink("Open line")
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
         Assert.Equal("0|E1", b.Callback("cmbWarehouse:EAST"))
     End Sub
 
@@ -337,19 +337,19 @@ Public Class SiteTests
     Public Sub SearchFiltersListAndClears()
         Dim b = Browser.SignedIn("admin")
         Assert.Contains("id='ctl00_Main_spOrders' style='visibility:hidden;display:none;'", b.Open(List))
-        b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "CustomerID;QEquals;C002")
+        b.Post("__EVENTTARGET", MainPrefix & "spOrders", "__EVENTARGUMENT", "CustomerID;QEquals;C002")
         Assert.Equal(4, Rows(b.Html, "C002"))
         Assert.Equal(0, Rows(b.Html, "C00[13]"))
         Assert.Contains("[CustomerID] = &#39;C002&#39;", b.Html)
         ' A value the column cannot take is told on the list page.
-        b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "Total;QGreater;abc")
+        b.Post("__EVENTTARGET", MainPrefix & "spOrders", "__EVENTARGUMENT", "Total;QGreater;abc")
         Assert.Contains("addOnLoadAlert(", b.Html)
         Assert.Equal(4, Rows(b.Html, "C002"))
-        Assert.Equal(10, Rows(b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "Clear"), "C00\d"))
+        Assert.Equal(10, Rows(b.Post("__EVENTTARGET", MainPrefix & "spOrders", "__EVENTARGUMENT", "Clear"), "C00\d"))
         ' A record's lines are filtered in memory.
         b.Open(Detail & "?OrderNumber=1")
         Assert.DoesNotContain("disabled", Regex.Match(b.PostLink("Lines"), "<table[^>]*spLines.*?</table>", RegexOptions.Singleline).Value)
-        b.Post("__EVENTTARGET", P & "spLines", "__EVENTARGUMENT", "ItemID;QEquals;ITEM2")
+        b.Post("__EVENTTARGET", MainPrefix & "spLines", "__EVENTARGUMENT", "ItemID;QEquals;ITEM2")
         Assert.Equal(1, Rows(b.Html, "ITEM2"))
         Assert.Equal(0, Rows(b.Html, "ITEM1"))
     End Sub
@@ -364,13 +364,13 @@ Public Class SiteTests
         b.Open("EnterpriseASPAR/OrderProcessing/WarehousePopup.aspx")
         Assert.Contains("setFieldData(document, 'EAST/E1', 'EAST\tE1')", b.PostLink("E1"))
         b.Open(Detail & "?OrderNumber=1")
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
         b.PostLink("Lines")
         b.PostLink("Open line")
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
-        b.Post(P & "ActionPanel1$__Save", "Save", P & "dvLine$ctl04", "7", P & "whSelector-Warehouse", "EAST", P & "whSelector-WarehouseBin", "E1")
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
+        b.Post(MainPrefix & "ActionPanel1$__Save", "Save", MainPrefix & "dvLine$ctl04", "7", MainPrefix & "whSelector-Warehouse", "EAST", MainPrefix & "whSelector-WarehouseBin", "E1")
         Assert.Contains("OrderHeaderDetail.aspx", b.Url.ToString())
-        b.Post(P & "ActionPanel1$__Save", "Save")
+        b.Post(MainPrefix & "ActionPanel1$__Save", "Save")
         Assert.Equal("E1", Browser.OrderValue(1, "WarehouseBinID", 1))
         Assert.Equal(7D, CDec(Browser.OrderValue(1, "Quantity", 1)))
     End Sub
@@ -381,8 +381,8 @@ Public Class SiteTests
         Assert.Equal(3, Regex.Matches(b.Open("EnterpriseASPAR/OrderProcessing/CustomerPopup.aspx"), ">C00\d<").Count)
         Assert.Contains("setFieldData(document, 'C003', 'C003')", b.PostLink("C003"))
         b.Open(Detail & "?OrderNumber=12")
-        b.Post(P & "ActionPanel1$__Edit", "Edit")
-        Assert.Contains("Alpha Corp", b.Post("__EVENTTARGET", P & "fvOrder$popCustomer", P & "fvOrder$popCustomer", "C001", P & "fvOrder$popCustomer-value", "C001"))
+        b.Post(MainPrefix & "ActionPanel1$__Edit", "Edit")
+        Assert.Contains("Alpha Corp", b.Post("__EVENTTARGET", MainPrefix & "fvOrder$popCustomer", MainPrefix & "fvOrder$popCustomer", "C001", MainPrefix & "fvOrder$popCustomer-value", "C001"))
     End Sub
 
     <Fact>
@@ -443,7 +443,7 @@ Public Class SiteTests
     Public Sub TitleOverrideKeepsPageTitle()
         Dim b = Browser.SignedIn("admin")
         Assert.Matches("lblPageHeader"">My Orders<", b.Open(List & "?PageTitle=My%20Orders"))
-        Assert.Matches("lblPageHeader"">My Orders<", b.Post("__EVENTTARGET", P & "gvOrders", "__EVENTARGUMENT", "Page$2"))
+        Assert.Matches("lblPageHeader"">My Orders<", b.Post("__EVENTTARGET", MainPrefix & "gvOrders", "__EVENTARGUMENT", "Page$2"))
         ' The theme's master holds the header as the main master does.
         b.Open("Default.aspx?theme=Blue")
         Assert.Matches("lblPageHeader"">My Orders<", b.Open(List & "?PageTitle=My%20Orders"))
@@ -469,7 +469,7 @@ Public Class SiteTests
             Assert.Equal("image/jpeg", resp.ContentType)
         End Using
         ' A list without rows draws no chart.
-        Dim html = b.Post("__EVENTTARGET", P & "spOrders", "__EVENTARGUMENT", "CustomerID;QEquals;C777")
+        Dim html = b.Post("__EVENTTARGET", MainPrefix & "spOrders", "__EVENTARGUMENT", "CustomerID;QEquals;C777")
         Assert.Contains("[CustomerID] = &#39;C777&#39;", html)
         Assert.DoesNotContain("/erp/charts/", html)
     End Sub

@@ -1,7 +1,7 @@
 Imports System.Web.UI.WebControls
 Imports EnterpriseASPClient.Controls
 
-''' <summary>The popup list of customers: choosing one returns its name and ID to the PopupControl that opened it.</summary>
+''' <summary>The popup list of customers: choosing one returns its ID, as text and value, to the PopupControl that opened it.</summary>
 Public Class CustomerPopupPage
     Inherits EnterpriseASPClient.Core.PageBase
 
